@@ -282,7 +282,7 @@ Public Class AppLoad
                 End If
 
                 If succ Then
-                    Dim copyCount = prepareRoomBorders(acDoc)
+                    Dim copyCount = prepareRoomBorders(acDoc, True, True, My.Settings.AppConfig_WallLayerNames_SOURCE, My.Settings.AppConfig_WallLayerName_WORK, 1, 0.3, 0)
                     ' A run that copies zero borders counts as a failure.
                     succ = copyCount > 0
                 End If
@@ -485,13 +485,13 @@ Public Class AppLoad
 
                         If Not dBlRefIdsSTD Is Nothing Then
                             For Each blId As Autodesk.AutoCAD.DatabaseServices.ObjectId In dBlRefIdsSTD
-                                DetectorJIG.drawHatch(blId, acTA, acMSBTR, borders)
+                                AppObjects.drawHatch(blId, acTA, acMSBTR, borders)
                             Next
                         End If
 
                         If Not dBlRefIdsZWB Is Nothing Then
                             For Each blId As Autodesk.AutoCAD.DatabaseServices.ObjectId In dBlRefIdsZWB
-                                DetectorJIG.drawHatch(blId, acTA, acMSBTR, borders)
+                                AppObjects.drawHatch(blId, acTA, acMSBTR, borders)
                             Next
                         End If
 
@@ -499,7 +499,7 @@ Public Class AppLoad
                         '??Je nach Melderart Hatchpoly zeichnen
                         If Not dBlRefIdsZWD Is Nothing Then
                             For Each blId As Autodesk.AutoCAD.DatabaseServices.ObjectId In dBlRefIdsZWD
-                                DetectorJIG.drawHatch(blId, acTA, acMSBTR, borders)
+                                AppObjects.drawHatch(blId, acTA, acMSBTR, borders)
                             Next
                         End If
 

@@ -89,7 +89,7 @@ Public Class AppObjects
         ' reported.
         If pDetectorType IsNot Nothing AndAlso pDetectorType.hasCoverage Then
             Dim pElev As Double = pDetectorType.ElevDefault
-            Dim pRadius As Double = pDetectorType.getCoverageRadius(pElev, True)
+            Dim pRadius As Double = pDetectorType.getCovRadiusByElev(pElev, True)
             ' The shortest ray starts at the full radius and only border hits lower it.
             Dim pMinLen As Double = pRadius
 
