@@ -33,18 +33,6 @@ Namespace Autodesk.AutoCAD.Colors
             End Get
         End Property
 
-        Friend ReadOnly Property IsByLayer As Boolean
-            Get
-                Return pIndex = 256
-            End Get
-        End Property
-
-        Friend ReadOnly Property IsByBlock As Boolean
-            Get
-                Return pIndex = 0
-            End Get
-        End Property
-
         Public Overrides Function ToString() As String
             If pIndex = 256 Then Return "BYLAYER"
             If pIndex = 0 Then Return "BYBLOCK"

@@ -1,4 +1,4 @@
-' Stand-in for Autodesk.AutoCAD.DatabaseServices (core): Database, transactions, ObjectId, DBObject, XData and small value types.
+' Stand-in for Autodesk.AutoCAD.DatabaseServices (core): Database, transactions, ObjectId, DBObject, XData, small value types; and Runtime.RXClass.
 
 Imports Autodesk.AutoCAD.Geometry
 
@@ -338,12 +338,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Friend ReadOnly Property IsActive As Boolean
-            Get
-                Return pActive
-            End Get
-        End Property
-
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
             Return GetObject(id, mode, False)
         End Function
@@ -372,10 +366,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End If
             pWriteOpened.Add(obj)
         End Sub
-
-        Friend Function HasOpened(obj As DBObject) As Boolean
-            Return pOpened.Contains(obj)
-        End Function
 
         Friend Function HasWriteOpened(obj As DBObject) As Boolean
             Return pWriteOpened.Contains(obj)

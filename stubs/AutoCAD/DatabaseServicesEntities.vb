@@ -443,14 +443,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Friend Property Elevation As Double
+        Friend ReadOnly Property Elevation As Double
             Get
                 Return pElevation
             End Get
-            Set(value As Double)
-                AssertWriteEnabled()
-                pElevation = value
-            End Set
         End Property
 
         Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)

@@ -191,10 +191,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Friend Function DotProduct(v As Vector3d) As Double
             Return pX * v.pX + pY * v.pY + pZ * v.pZ
         End Function
-
-        Friend Function MultiplyBy(factor As Double) As Vector3d
-            Return New Vector3d(pX * factor, pY * factor, pZ * factor)
-        End Function
     End Structure
 
     ''' <summary>4x4 transformation (row-major); a default instance acts as the identity.</summary>

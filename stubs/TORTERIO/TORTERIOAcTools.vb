@@ -93,13 +93,8 @@ Namespace TORTERIO.TORTERIOAcadConn
 
 #Region "Layers and linetypes"
 
-        ''' <summary>
-        ''' The layer's id: an existing layer (ReturnExisting) or a new one added in the caller's transaction.
-        ''' Colour 1-255, lineweight in hundredths of a millimetre (nearest standard value; -3 = default), linetype
-        ''' ("" = Continuous for a new layer, unchanged for an existing one), transparency 0-90 percent. Frozen -1 leaves
-        ''' the frozen state, 0 thaws, 1 freezes. UpdateExisting applies colour, lineweight, linetype and transparency
-        ''' to an existing layer too. ObjectId.Null when the layer cannot be had (empty or invalid name, invalid values).
-        ''' </summary>
+        ''' <summary>The existing layer (ReturnExisting; UpdateExisting applies the values to it) or a new one in TrAct. Colour 1-255, lineweight in
+        ''' 1/100 mm, linetype "" = Continuous, transparency 0-90 %, Frozen -1 keep / 0 thaw / 1 freeze. ObjectId.Null on invalid input.</summary>
         Public Function createLayer(TrAct As Transaction, DB As Database, LayerName As String, LayerColor As Short, LayerFrozen As Integer, LayerLineWeight As Integer, LayerLinetype As String, UpdateExisting As Boolean, ReturnExisting As Boolean, LayerTransparency As Short) As ObjectId
             Try
                 If TrAct Is Nothing OrElse DB Is Nothing OrElse String.IsNullOrWhiteSpace(LayerName) Then Return ObjectId.Null
