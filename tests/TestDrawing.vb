@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
@@ -24,7 +25,7 @@ Friend Module TestDrawing
         For Each f In Directory.GetFiles(Path.Combine(BinFolder, "sample"))
             File.Copy(f, Path.Combine(folder, Path.GetFileName(f)))
         Next
-        Return Application.DocumentManager.Open(Path.Combine(folder, name))
+        Return Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Open(Path.Combine(folder, name))
     End Function
 
     ''' <summary>Runs the action with the given prompt answers and returns what was written to the command line.</summary>
@@ -52,6 +53,54 @@ Friend Module TestDrawing
                 If String.Equals(ent.Layer, layer, StringComparison.OrdinalIgnoreCase) Then result.Add(ent)
             Next
         End Using
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Answers the next modal window (a message box or a dialog) from a timer: the answer gets the
+    ''' window once it shows; the function returned gives the texts the window showed.
+    ''' </summary>
+    Friend Function AnswerNextDialog(answer As Action(Of Form)) As Func(Of String)
+        Dim before As New List(Of Form)(System.Windows.Forms.Application.OpenForms.Cast(Of Form))
+        Dim seen As String = Nothing
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToList
+                                       If Not before.Contains(f) AndAlso f.Visible AndAlso f.Modal Then
+                                           timer.Stop()
+                                           seen = String.Join(vbLf, AllTexts(f))
+                                           answer(f)
+                                           Return
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Return Function() seen
+    End Function
+
+    Friend Function AllTexts(c As Control) As List(Of String)
+        Dim result As New List(Of String) From {c.Text}
+        ' Mono's message box draws its text; it keeps it in a private field.
+        Dim boxText = c.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If boxText IsNot Nothing Then result.Add(CStr(boxText.GetValue(c)))
+        For Each child As Control In c.Controls
+            result.AddRange(AllTexts(child))
+        Next
+        Return result
+    End Function
+
+    ''' <summary>Answers a message box with its first button.</summary>
+    Friend Sub PressFirstButton(f As Form)
+        Dim b = AllControls(Of Button)(f).FirstOrDefault()
+        If b IsNot Nothing Then b.PerformClick() Else f.Close()
+    End Sub
+
+    Friend Function AllControls(Of T As Control)(c As Control) As List(Of T)
+        Dim result As New List(Of T)
+        For Each child As Control In c.Controls
+            If TypeOf child Is T Then result.Add(child)
+            result.AddRange(AllControls(Of T)(child))
+        Next
         Return result
     End Function
 
