@@ -205,9 +205,15 @@ Namespace Autodesk.AutoCAD.EditorInput
             Dim status As SamplerStatus = jig.RunSampler(prompts)
             Dim acquired As PromptPointResult = prompts.LastResult
             If acquired Is Nothing OrElse acquired.Status <> PromptStatus.OK Then Return New PromptPointResult(PromptStatus.Cancel, New Point3d(0, 0, 0))
-            If status = SamplerStatus.OK Then jig.RunWorldDraw(New GraphicsInterface.WorldDraw())
+            If status = SamplerStatus.OK Then
+                LastPreview = New GraphicsInterface.WorldDraw()
+                jig.RunWorldDraw(LastPreview)
+            End If
             Return New PromptPointResult(PromptStatus.OK, acquired.Value)
         End Function
+
+        ''' <summary>What the last jig drew in its preview (for tests).</summary>
+        Friend Shared Property LastPreview As GraphicsInterface.WorldDraw
 
         ''' <summary>The document's current view (centre, height, width, twist).</summary>
         Public Function GetCurrentView() As ViewTableRecord
