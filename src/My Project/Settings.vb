@@ -8,7 +8,9 @@ Namespace My
         ''' </summary>
         Private Sub MySettings_SettingsSaving(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.SettingsSaving
             For Each value As System.Configuration.SettingsPropertyValue In PropertyValues
-                If value.UsingDefaultValue Then value.PropertyValue = value.PropertyValue
+                ' A setting never read counts as default only after its value is read.
+                Dim current As Object = value.PropertyValue
+                If value.UsingDefaultValue Then value.PropertyValue = current
             Next
         End Sub
 
