@@ -66,6 +66,7 @@ Namespace Autodesk.AutoCAD.Windows
         Private pDock As DockSides = DockSides.None
         Private pDockEnabled As DockSides = DockSides.Left Or DockSides.Right
         Private pPaletteSize As System.Drawing.Size = System.Drawing.Size.Empty
+        Private pLocationWhenRestored As System.Drawing.Point? = Nothing
 
         Public Sub New(name As String, toolId As Guid)
             pToolId = toolId
@@ -112,7 +113,7 @@ Namespace Autodesk.AutoCAD.Windows
 
         Private Sub SaveState()
             If pForm.IsDisposed Then Return
-            pSavedStates(pToolId) = New SavedState With {.Location = pForm.Location, .Size = pForm.Size, .Dock = pDock}
+            pSavedStates(pToolId) = New SavedState With {.Location = Location, .Size = pForm.Size, .Dock = pDock}
         End Sub
 
         ''' <summary>A docked palette set stands full height against the left or right edge of the screen.</summary>
@@ -191,14 +192,19 @@ Namespace Autodesk.AutoCAD.Windows
             End Set
         End Property
 
-        ''' <summary>Moving a docked palette set makes it float.</summary>
+        ''' <summary>Moving a docked palette set makes it float. A minimised one takes its new place when restored
+        ''' (Mono's form drops a location set while minimised).</summary>
         Public Property Location As System.Drawing.Point
             Get
-                Return pForm.Location
+                Return If(pLocationWhenRestored, pForm.Location)
             End Get
             Set(value As System.Drawing.Point)
                 pDock = DockSides.None
-                pForm.Location = value
+                If pForm.WindowState = FormWindowState.Minimized Then
+                    pLocationWhenRestored = value
+                Else
+                    pForm.Location = value
+                End If
             End Set
         End Property
 
@@ -206,7 +212,7 @@ Namespace Autodesk.AutoCAD.Windows
         Public Property DeviceIndependentLocation As System.Windows.Point
             Get
                 Dim scale As System.Drawing.SizeF = DpiScale()
-                Return New System.Windows.Point(pForm.Left / scale.Width, pForm.Top / scale.Height)
+                Return New System.Windows.Point(Location.X / scale.Width, Location.Y / scale.Height)
             End Get
             Set(value As System.Windows.Point)
                 Dim scale As System.Drawing.SizeF = DpiScale()
@@ -226,6 +232,10 @@ Namespace Autodesk.AutoCAD.Windows
             End Get
             Set(value As Window.State)
                 pForm.WindowState = If(value = Window.State.Minimized, FormWindowState.Minimized, FormWindowState.Normal)
+                If value = Window.State.Normal AndAlso pLocationWhenRestored.HasValue Then
+                    pForm.Location = pLocationWhenRestored.Value
+                    pLocationWhenRestored = Nothing
+                End If
             End Set
         End Property
 
