@@ -240,6 +240,12 @@ Public Class DetectorTests
                 Dim distLine As Line = OnLayer(doc, "EldeFen_Wandabstand").Cast(Of Line).Single()
                 ' The parallel on the detector's side of the wall segment 0,8-0,0.
                 Assert.Equal({0.5, 8, 0.5, 0}, {distLine.StartPoint.X, distLine.StartPoint.Y, distLine.EndPoint.X, distLine.EndPoint.Y}.Select(Function(v) Math.Round(v, 9)))
+
+                ' EldeFen_delOffsetBorders removes the distance lines and nothing else.
+                Dim walls As Integer = OnLayer(doc, Settings.Default.AppConfig_WallLayerName_WORK).Count
+                Run("", AddressOf AppLoad.Commands.EldeFen_delOffsetBorders)
+                Assert.Empty(OnLayer(doc, "EldeFen_Wandabstand"))
+                Assert.Equal(walls, OnLayer(doc, Settings.Default.AppConfig_WallLayerName_WORK).Count)
             End Sub)
     End Sub
 
