@@ -475,12 +475,9 @@ Public Class UC_QueryAndReplace
         Dim XlsxFileName As String = ""
         Try
             If isok Then
-                ' As in getCfgFolderName, a path starting with "." is resolved against the
-                ' application folder.
-                XlsxFileName = combinePathFile(My.Settings.AppConfig_QRYCfgFolder, FileName)
-                If XlsxFileName.StartsWith(".") Then
-                    XlsxFileName = combinePathFile(My.Application.Info.DirectoryPath, XlsxFileName)
-                End If
+                ' The file is taken from the folder the list was read from: the setting's
+                ' folder, or the one getCfgFolderName falls back to when that is missing.
+                XlsxFileName = combinePathFile(Me.getCfgFolderName(True), FileName)
 
                 isok = My.Computer.FileSystem.FileExists(XlsxFileName)
                 If Not isok Then
@@ -1171,9 +1168,9 @@ Public Class QRYSourceFilterItem
                                                     Debug.Print("")
                                             End Select
                                         Case GetType(F_LineweightSelection.LineWeightItem)
-                                            ' The lineweight item is built from the upper-cased
-                                            ' cell text.
-                                            Prop.SetValue(newItem.pPropGridContent, New F_LineweightSelection.LineWeightItem(objCell.ToString.ToUpper))
+                                            ' The lineweight item is built from the cell text as
+                                            ' written, so it matches the lineweight list again.
+                                            Prop.SetValue(newItem.pPropGridContent, New F_LineweightSelection.LineWeightItem(objCell.ToString))
 
                                         Case Else
                                             Prop.SetValue(newItem.pPropGridContent, objCell)
