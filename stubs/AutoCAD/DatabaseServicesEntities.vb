@@ -150,11 +150,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 AssertWriteEnabled()
                 If String.IsNullOrEmpty(value) Then Throw New ArgumentException("eInvalidInput: empty linetype.")
                 Dim db As Database = If(pDatabase, Database.WorkingDatabase)
-                If db IsNot Nothing Then
-                    Dim id As ObjectId = db.LinetypeTableDirect.GetRecordId(value)
-                    If Not id.IsValid Then Throw New ArgumentException("eKeyNotFound: linetype '" & value & "'.")
-                    value = DirectCast(id.GetObjectDirect(), SymbolTableRecord).Name
-                End If
+                If db IsNot Nothing Then value = db.LinetypeTableDirect.RecordName(value)
                 pLinetype = value
             End Set
         End Property

@@ -160,6 +160,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Sub New()
             MyBase.New()
         End Sub
+
+        ''' <summary>The linetype's name as the drawing spells it; throws when the drawing has no such linetype.</summary>
+        Friend Function RecordName(name As String) As String
+            Dim id As ObjectId = GetRecordId(name)
+            If Not id.IsValid Then Throw New ArgumentException("eKeyNotFound: linetype '" & name & "'.")
+            Return DirectCast(id.GetObjectDirect(), SymbolTableRecord).Name
+        End Function
     End Class
 
     Public NotInheritable Class RegAppTable
@@ -401,11 +408,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 AssertWriteEnabled()
                 If value Is Nothing OrElse String.Equals(value, "ByLayer", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(value, "ByBlock", StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("eInvalidInput: invalid layer linetype.")
                 Dim db As Database = If(pDatabase, Database.WorkingDatabase)
-                If db IsNot Nothing Then
-                    Dim id As ObjectId = db.LinetypeTableDirect.GetRecordId(value)
-                    If Not id.IsValid Then Throw New ArgumentException("eKeyNotFound: linetype '" & value & "'.")
-                    value = DirectCast(id.GetObjectDirect(), SymbolTableRecord).Name
-                End If
+                If db IsNot Nothing Then value = db.LinetypeTableDirect.RecordName(value)
                 pLinetype = value
             End Set
         End Property
