@@ -164,16 +164,16 @@ Public Class AppConfigFile
 
     Friend ReadOnly Property getDetectorNamesSTD() As List(Of String)
         Get
-            ' The list is built once. If no detector has this mount type it stays Nothing, so
-            ' Nothing is returned and the scan repeats on every call.
+            ' The block names are collected once; the list is empty when no detector has this
+            ' mount type.
             If pDetectorNamesSTD Is Nothing Then
                 Dim lNames As List(Of String) = New List(Of String)
                 For Each iDT As DetectorType In pDetectorTypes.Values
                     If iDT.MountType = DetectorType.MountingType.STD Then
-                        lNames.Add(iDT.Name)
+                        lNames.Add(iDT.BlockName)
                     End If
                 Next
-                If lNames.Count > 0 Then pDetectorNamesSTD = lNames
+                pDetectorNamesSTD = lNames
             End If
             Return pDetectorNamesSTD
         End Get
@@ -185,10 +185,10 @@ Public Class AppConfigFile
                 Dim lNames As List(Of String) = New List(Of String)
                 For Each iDT As DetectorType In pDetectorTypes.Values
                     If iDT.MountType = DetectorType.MountingType.ZWB Then
-                        lNames.Add(iDT.Name)
+                        lNames.Add(iDT.BlockName)
                     End If
                 Next
-                If lNames.Count > 0 Then pDetectorNamesZWB = lNames
+                pDetectorNamesZWB = lNames
             End If
             Return pDetectorNamesZWB
         End Get
@@ -200,10 +200,10 @@ Public Class AppConfigFile
                 Dim lNames As List(Of String) = New List(Of String)
                 For Each iDT As DetectorType In pDetectorTypes.Values
                     If iDT.MountType = DetectorType.MountingType.ZWD Then
-                        lNames.Add(iDT.Name)
+                        lNames.Add(iDT.BlockName)
                     End If
                 Next
-                If lNames.Count > 0 Then pDetectorNamesZWD = lNames
+                pDetectorNamesZWD = lNames
             End If
             Return pDetectorNamesZWD
         End Get
@@ -506,9 +506,6 @@ Public Class AppConfigFile
                             ' hex: handle 675 gives "_2A3".
                             pID = Format(Now(), "yyyyMMddHHmmssffff") & "_" & Hex(AcBlockref.Handle.Value).ToString
                         End If
-                        If pElev <= 0 Then
-                            pElev = Detector.getCovRadiusByElev(0)
-                        End If
                         AcResult = New AcDb.ResultBuffer
                         AcResult.Add(New AcDb.TypedValue(AcDb.DxfCode.ExtendedDataRegAppName, My.Settings.AppConfig_EEDAppName_MelderHatch))
                         AcResult.Add(New AcDb.TypedValue(AcDb.DxfCode.ExtendedDataAsciiString, pID))
@@ -630,7 +627,7 @@ Public Class AppConfigFile
                     iEEDdata = EEDdata.createEEDdataItemFromEED(iEnt)
                     ' getDetectorByBlockName gives no message when nothing matches, so the Else
                     ' branch below is the only report of a miss.
-                    Dim iDetector As AppConfigFile.DetectorType = AppConfigFile.getDetectorByBlockName(iEEDdata.pMelderName)
+                    Dim iDetector As AppConfigFile.DetectorType = AppConfigFile.getDetectorByBlockName(iEEDdata.pBlockName)
                     If iDetector IsNot Nothing Then
                         ' The object returned by getDetectorByBlockName is the shared DetectorType
                         ' from the loaded table. Setting its elevation here changes the cached

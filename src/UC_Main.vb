@@ -127,15 +127,13 @@ Public Class UC_Main
             If mdirFiles IsNot Nothing AndAlso mdirFiles.Count > 0 Then
                 COMB_ConfigFiles.Items.Clear()
                 For Each mCFGfile As String In mdirFiles
-                    ' Mid is 1-based and LastIndexOf is 0-based, so +2 skips the backslash. For
-                    ' "C:\cfg\a.xlsx" LastIndexOf gives 6 and Mid from 8 gives "a.xlsx".
-                    COMB_ConfigFiles.Items.Add(Mid(mCFGfile, mCFGfile.LastIndexOf("\") + 2))
+                    COMB_ConfigFiles.Items.Add(IO.Path.GetFileName(mCFGfile))
                 Next
-                If COMB_ConfigFiles.Items.Contains(COMB_ConfigFiles.Text) Then
-                    COMB_ConfigFiles.SelectedItem = COMB_ConfigFiles.Text
+                If COMB_ConfigFiles.Items.Contains(My.Settings.AppConfig_MldCfgFilename) Then
+                    COMB_ConfigFiles.SelectedItem = My.Settings.AppConfig_MldCfgFilename
                 Else
-                    ' Falls back to the first file when the current text is not among the listed
-                    ' names. A changed index raises COMB_ConfigFiles_SelectedIndexChanged, which
+                    ' Falls back to the first file when the workbook in the settings is not among
+                    ' the listed names. A changed index raises COMB_ConfigFiles_SelectedIndexChanged, which
                     ' saves the file name and reloads the detector types.
                     COMB_ConfigFiles.SelectedIndex = 0
                 End If

@@ -106,8 +106,7 @@ Public Class DetectorTests
     Public Sub MainTab_ListsWorkbooks_ImportsTypes_ShowsRadiusByTheSheetsFormulaAndMountType()
         OnMainTab(Nothing, Nothing,
             Sub(m)
-                ' Under Linux the combo shows the full path: the code cuts the name at the last backslash.
-                Assert.EndsWith("Melder.xlsx", CStr(m.COMB_ConfigFiles.Items(0)))
+                Assert.Equal("Melder.xlsx", CStr(m.COMB_ConfigFiles.Items(0)))
                 Assert.Equal({"MELDER_STD", "MELDER_ZWB", "MELDER_ZWD"}, m.COMB_DetectorTypes.Items.Cast(Of String).ToArray)
                 m.COMB_DetectorTypes.SelectedItem = "MELDER_ZWB"
                 m.TXT_DetectorElev.Text = "5"
@@ -145,6 +144,65 @@ Public Class DetectorTests
         ' Putting the folder back reloads the shipped workbook.
         Assert.NotNull(AppConfigFile.sharedInstance)
         Assert.Equal(3, MainTab().COMB_DetectorTypes.Items.Count)
+    End Sub
+
+    ''' <summary>
+    ''' A workbook of the user's own in a new folder, made from the shipped one: type names that differ
+    ''' from the block names (MELDER_STD, MELDER_ZWB) and no ZWD type.
+    ''' </summary>
+    Private Shared Function OwnWorkbookFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "eldefen-cfg-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim shipped = Path.Combine(BinFolder, "MldConfig", "Melder.xlsx")
+        File.Copy(shipped, Path.Combine(folder, "Melder.xlsx"))
+        Using p As New OfficeOpenXml.ExcelPackage(New FileInfo(shipped))
+            Dim ws = p.Workbook.Worksheets.First()
+            ws.Cells(2, 1).Value = "Rauchmelder Decke"
+            ws.Cells(3, 1).Value = "Rauchmelder Zwischenboden"
+            ws.DeleteRow(4)
+            p.SaveAs(New FileInfo(Path.Combine(folder, "Anlage.xlsx")))
+        End Using
+        Return folder
+    End Function
+
+    <Fact>
+    Public Sub OwnWorkbook_RefreshKeepsIt_HatchesItsTypesByBlockName_MovedDetectorsKeepTheirRadius()
+        Dim doc = OpenSample()
+        OnMainTab(Nothing, Nothing,
+            Sub(m)
+                Settings.Default.AppConfig_MldCfgFolder = OwnWorkbookFolder()
+                m.CMD_ConfigFiles_ListRefresh.PerformClick()
+                ' The refresh keeps the chosen workbook (not the first listed) and its types.
+                m.COMB_ConfigFiles.SelectedIndex = 1
+                Dim chosen = m.COMB_ConfigFiles.Text, types = m.COMB_DetectorTypes.Items.Cast(Of String).ToArray
+                m.CMD_ConfigFiles_ListRefresh.PerformClick()
+                Assert.Equal(chosen, m.COMB_ConfigFiles.Text)
+                Assert.Equal(types, m.COMB_DetectorTypes.Items.Cast(Of String).ToArray)
+
+                m.COMB_ConfigFiles.SelectedItem = "Anlage.xlsx"
+                Assert.Equal({"Rauchmelder Decke", "Rauchmelder Zwischenboden"}, m.COMB_DetectorTypes.Items.Cast(Of String).ToArray)
+                Run("", AddressOf AppLoad.Commands.EldeFen_prepareBorders)
+                Assert.Equal("", Run("", AddressOf AppLoad.Commands.EldeFen_drawDetectorHatches))
+                Assert.Equal(2, Hatches(doc, "EldeFen_Deckung_STD").Count)
+                Assert.Single(Hatches(doc, "EldeFen_Deckung_ZWB"))
+                Assert.Empty(Hatches(doc, "EldeFen_Deckung_ZWD"))
+
+                ' The detector at 50,50 was hatched with the default radius 6.5; moved, it keeps it.
+                Dim far = Inserts(doc, "MELDER_STD").Single(Function(b) b.Position.X = 50)
+                Run(far.Handle.ToString & vbLf & "40,40" & vbLf, AddressOf AppLoad.Commands.EldeFen_moveExistingDetector)
+                Assert.Equal(40.0, far.Position.X)
+                Assert.Equal(6.5, Hatches(doc, "EldeFen_Deckung_STD").Single(Function(h) EEDId(h) = EEDId(far)).Loops(0).Radius)
+                Assert.Equal((Math.PI * 6.5 * 6.5).ToString("0.00"), Att(doc, far, "FLAECHE"))
+
+                ' Placed at 0,0 (the jig's start point) at elevation 0, then moved: the default radius too.
+                m.COMB_DetectorTypes.SelectedItem = "Rauchmelder Decke"
+                m.TXT_DetectorElev.Text = "0"
+                Run("0,0" & vbLf, AddressOf AppLoad.Commands.EldeFen_createNewDetector)
+                Dim placed = Inserts(doc, "MELDER_STD").Single(Function(b) b.Position.X = 0 AndAlso b.Position.Y = 0)
+                Assert.NotNull(Hatches(doc, "EldeFen_Deckung_STD").SingleOrDefault(Function(h) EEDId(h) = EEDId(placed)))
+                Run(placed.Handle.ToString & vbLf & "60,40" & vbLf, AddressOf AppLoad.Commands.EldeFen_moveExistingDetector)
+                Assert.Equal(6.5, Hatches(doc, "EldeFen_Deckung_STD").Single(Function(h) EEDId(h) = EEDId(placed)).Loops(0).Radius)
+            End Sub)
     End Sub
 
     ' ---- J6 ----

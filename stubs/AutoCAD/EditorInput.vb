@@ -199,16 +199,18 @@ Namespace Autodesk.AutoCAD.EditorInput
             Return path
         End Function
 
-        ''' <summary>Runs a jig as the host does: Sampler acquires the point (read from Input), WorldDraw draws the preview.</summary>
+        ''' <summary>
+        ''' Runs a jig as the host does: Sampler acquires the point (read from Input), WorldDraw draws the preview.
+        ''' The host has drawn the jig by the time the cursor reaches a point, so WorldDraw runs also when Sampler
+        ''' answers NoChange (a point equal to the jig's start).
+        ''' </summary>
         Public Function Drag(jig As DrawJig) As PromptPointResult
             Dim prompts As New JigPrompts()
-            Dim status As SamplerStatus = jig.RunSampler(prompts)
+            jig.RunSampler(prompts)
             Dim acquired As PromptPointResult = prompts.LastResult
             If acquired Is Nothing OrElse acquired.Status <> PromptStatus.OK Then Return New PromptPointResult(PromptStatus.Cancel, New Point3d(0, 0, 0))
-            If status = SamplerStatus.OK Then
-                LastPreview = New GraphicsInterface.WorldDraw()
-                jig.RunWorldDraw(LastPreview)
-            End If
+            LastPreview = New GraphicsInterface.WorldDraw()
+            jig.RunWorldDraw(LastPreview)
             Return New PromptPointResult(PromptStatus.OK, acquired.Value)
         End Function
 
