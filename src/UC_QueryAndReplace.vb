@@ -62,9 +62,7 @@ Public Class UC_QueryAndReplace
             If Not fileList Is Nothing AndAlso fileList.Count > 0 Then
                 Me.COMB_ConfigFiles.Items.Clear()
                 For Each File As String In fileList
-                    ' LastIndexOf is zero-based and Mid one-based, so +2 starts just after the
-                    ' last backslash: "C:\Cfg\a.xlsx" gives "a.xlsx".
-                    Me.COMB_ConfigFiles.Items.Add(Mid(File, File.LastIndexOf("\") + 2))
+                    Me.COMB_ConfigFiles.Items.Add(IO.Path.GetFileName(File))
                 Next
                 ' Selection priority: the requested name first, then the previous selection, then
                 ' the first file.
@@ -276,11 +274,10 @@ Public Class UC_QueryAndReplace
                         Else
                             ' The existing workbook is moved to the .bak name, so SaveAs writes a
                             ' new file and the previous version survives a failed save. RenameFile
-                            ' takes a bare name; LastIndexOf is zero-based and Mid one-based, so
-                            ' +2 starts just after the last backslash.
+                            ' takes a bare name.
                             Try
                                 'rename file to overwrite
-                                My.Computer.FileSystem.RenameFile(FileName, Mid(BakFileName, BakFileName.LastIndexOf("\") + 2))
+                                My.Computer.FileSystem.RenameFile(FileName, IO.Path.GetFileName(BakFileName))
                             Catch ex As Exception
                                 strErr = ex
                             End Try
@@ -1137,8 +1134,8 @@ Public Class QRYSourceFilterItem
                     Dim objCell As Object = XlsxSheet.Cells(RowIndex, Col).Value
                     If Not objCell Is Nothing AndAlso objCell.ToString.Trim.Length > 0 Then
                         Dim propName As String = objHead.ToString.Trim.ToUpper
-                        ' Same matching as for definitions. isXRef and isOverlay are read-only, so
-                        ' their columns are written on save but never restored.
+                        ' Same matching as for definitions. isXRef and isOverlay are restored
+                        ' through their private setters.
                         For Each Prop As System.Reflection.PropertyInfo In newItem.pPropGridContent.GetType.GetProperties
                             If Prop.Name.ToUpper = propName Then
                                 If Prop.CanWrite Then
@@ -1270,19 +1267,26 @@ Public Class QRYSourceFilterItem
             End Set
         End Property
         ''' <summary>
-        ''' Read-only: set only from a picked block reference and never restored from Excel.
+        ''' Read-only in the grid: set from a picked block reference, and restored from Excel
+        ''' through the private setter.
         ''' </summary>
         <DisplayName(" Is XRef")>
-        Public ReadOnly Property isXRef As Boolean
+        Public Property isXRef As Boolean
             Get
                 Return Me.pParent.pGeomTypeIsReference
             End Get
+            Private Set(value As Boolean)
+                Me.pParent.pGeomTypeIsReference = value
+            End Set
         End Property
         <DisplayName("Is Overlay")>
-        Public ReadOnly Property isOverlay As Boolean
+        Public Property isOverlay As Boolean
             Get
                 Return Me.pParent.pGeomTypeIsOverlay
             End Get
+            Private Set(value As Boolean)
+                Me.pParent.pGeomTypeIsOverlay = value
+            End Set
         End Property
 
 

@@ -48,6 +48,18 @@ Public Class QueryAndReplaceTests
         End Using
     End Sub
 
+    ''' <summary>The palette's AnfrageUndErsetung tab, shown.</summary>
+    Private Shared Function RulesTab() As UC_QueryAndReplace
+        Dim uc As UC_QueryAndReplace = Nothing
+        Run("", Sub()
+                    AppLoad.Commands.AppLoad()
+                    uc = GetType(AppLoad).GetField("pQueryAndReplaceUI", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+                    CType(uc.Parent.Parent, TabControl).SelectedTab = uc.Parent
+                    System.Windows.Forms.Application.DoEvents()
+                End Sub)
+        Return uc
+    End Function
+
     ''' <summary>The palette's tab, shown, with the rule folder set to a new folder holding start.xlsx; the setting is put back afterwards.</summary>
     Private Shared Sub WithRules(fill As Action(Of ExcelWorksheet), test As Action(Of UC_QueryAndReplace, String))
         Dim folder As String = Path.Combine(Path.GetTempPath(), "eldefen-qry-" & Guid.NewGuid.ToString("N"))
@@ -56,14 +68,7 @@ Public Class QueryAndReplaceTests
         Dim old As String = Settings.Default.AppConfig_QRYCfgFolder
         Try
             Settings.Default.AppConfig_QRYCfgFolder = folder
-            Dim uc As UC_QueryAndReplace = Nothing
-            Run("", Sub()
-                        AppLoad.Commands.AppLoad()
-                        uc = GetType(AppLoad).GetField("pQueryAndReplaceUI", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
-                        CType(uc.Parent.Parent, TabControl).SelectedTab = uc.Parent
-                        System.Windows.Forms.Application.DoEvents()
-                    End Sub)
-            test(uc, folder)
+            test(RulesTab(), folder)
         Finally
             Settings.Default.AppConfig_QRYCfgFolder = old
             Settings.Default.Save()
@@ -97,11 +102,11 @@ Public Class QueryAndReplaceTests
         Return pd.GetValue(grid.SelectedObject).ToString
     End Function
 
-    ''' <summary>Answers the save dialog with that path and the overwrite question with OK.</summary>
+    ''' <summary>Answers the save dialog with that path (Nothing: the name it proposes) and the overwrite question with OK.</summary>
     Private Shared Function SaveAs(uc As UC_QueryAndReplace, file As String) As String
         AnswerNextDialog(Sub(f)
-                             AllControls(Of ComboBox)(f).First(Function(c) c.Text.EndsWith(".xlsx")).Text = file
-                             AnswerNextDialog(AddressOf PressFirstButton)
+                             If file IsNot Nothing Then AllControls(Of ComboBox)(f).First(Function(c) c.Text.EndsWith(".xlsx")).Text = file
+                             If file Is Nothing OrElse System.IO.File.Exists(file) Then AnswerNextDialog(AddressOf PressFirstButton)
                              AllControls(Of Button)(f).First(Function(b) b.Text = "Save").PerformClick()
                          End Sub)
         Return Run("", Sub() uc.CMD_ConfigFileSave.PerformClick())
@@ -123,7 +128,10 @@ Public Class QueryAndReplaceTests
 
     <Fact>
     Public Sub Job_NewDefinitionWithPickedFiltersAndDialogEdits_SavedWithBak_ReloadsTheSame()
-        Dim doc = OpenSample()
+        ' The sample with its xref attached as an overlay.
+        Dim sample = OpenSample().Name
+        File.WriteAllText(sample, File.ReadAllText(sample).Replace("xref=plan_xref.dwg", "xref=plan_xref.dwg" & vbTab & "overlay=1"))
+        Dim doc = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.Open(sample)
         Dim lineInBlock As String
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction()
             Dim bt As BlockTable = tr.GetObject(doc.Database.BlockTableId, OpenMode.ForRead)
@@ -134,8 +142,7 @@ Public Class QueryAndReplaceTests
             Sub(uc, folder)
                 Dim tree = uc.TREE_GeomReplacements
                 Run("", Sub() uc.CMD_ConfigFiles_ListRefresh.PerformClick())
-                ' Under Linux the combo shows the full path: the code cuts file names at the last backslash.
-                Assert.EndsWith("start.xlsx", uc.COMB_ConfigFiles.Text)
+                Assert.Equal("start.xlsx", uc.COMB_ConfigFiles.Text)
                 Assert.Equal("Start", tree.Nodes.Cast(Of TreeNode).Single().Text)
 
                 Run("", Sub() uc.CMD_NewReplacementItem.PerformClick())
@@ -145,9 +152,12 @@ Public Class QueryAndReplaceTests
                 Pick(uc, def, "111/" & lineInBlock, Level(1))
                 Pick(uc, def, "101")
                 Pick(uc, def, "102")
-                Assert.Equal({"BlockReference (WANDBLK / 0)", "Line (WAND)", "Line (0)"}, def.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray)
+                Pick(uc, def, "112")
+                Assert.Equal({"BlockReference (WANDBLK / 0)", "Line (WAND)", "Line (0)", "BlockReference (PLAN_XREF / 0)"}, def.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text).ToArray)
+                Assert.Contains("isXRef=True; isOverlay=True", Dump(tree))
+                tree.SelectedNode = def.Nodes(2)
                 Run("", Sub() uc.CMD_removeGeomItem.PerformClick())
-                Assert.Equal(2, def.Nodes.Count)
+                Assert.Equal(3, def.Nodes.Count)
 
                 tree.SelectedNode = def.Nodes(1)
                 Dim grid = uc.PG_SourceObjectFilter
@@ -172,8 +182,8 @@ Public Class QueryAndReplaceTests
                 props("GeomTransparency").SetValue(grid.SelectedObject, props("GeomTransparency").Converter.ConvertFrom("40"))
                 Dim before As String = Dump(tree)
 
-                ' Saved over the chosen file, named as on Windows (MONO_IOMAP maps the backslash).
-                Assert.Equal("", SaveAs(uc, folder & "\start.xlsx"))
+                ' Saved over the chosen file with the dialog's own answer.
+                Assert.Equal("", SaveAs(uc, Nothing))
                 Using bak As New ExcelPackage(New FileInfo(Path.Combine(folder, "start.bak")))
                     Assert.Equal("Start", bak.Workbook.Worksheets("OLD").Cells(4, 2).Value)
                 End Using
@@ -186,6 +196,28 @@ Public Class QueryAndReplaceTests
                 Assert.Equal(before, Dump(tree))
                 Assert.NotSame(def, tree.Nodes(1))
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FreshInstall_ListsTheShippedRuleFile_NewDefinitionSavedUnderANewNameIsSelected()
+        OpenSample()
+        Dim s = Settings.Default, old As String = s.AppConfig_QRYCfgFolder
+        Dim shipped As String = Path.Combine(BinFolder, "QryConfig")
+        Try
+            s.AppConfig_QRYCfgFolder = CStr(s.Properties("AppConfig_QRYCfgFolder").DefaultValue)
+            Dim uc = RulesTab()
+            Run("", Sub() uc.CMD_ConfigFiles_ListRefresh.PerformClick())
+            Assert.Equal({"Abfragen.xlsx"}, uc.COMB_ConfigFiles.Items.Cast(Of String).ToArray)
+            Assert.Empty(uc.TREE_GeomReplacements.Nodes)
+            Run("", Sub() uc.CMD_NewReplacementItem.PerformClick())
+            Pick(uc, uc.TREE_GeomReplacements.SelectedNode, "101")
+            Assert.Equal("", SaveAs(uc, Path.Combine(shipped, "erste.xlsx")))
+            Assert.Equal("erste.xlsx", uc.COMB_ConfigFiles.Text)
+            Assert.Equal("Line (WAND)", uc.TREE_GeomReplacements.Nodes.Cast(Of TreeNode).Single().Nodes(0).Text)
+        Finally
+            s.AppConfig_QRYCfgFolder = old
+            File.Delete(Path.Combine(shipped, "erste.xlsx"))
+        End Try
     End Sub
 
     <Fact>

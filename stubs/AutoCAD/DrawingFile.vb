@@ -12,7 +12,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             {"LTYPE", {"name", "handle"}},
             {"REGAPP", {"name", "handle"}},
             {"LAYER", {"name", "color", "frozen", "lw", "ltype", "transp", "handle"}},
-            {"BLOCK", {"name", "xref", "handle"}},
+            {"BLOCK", {"name", "xref", "overlay", "handle"}},
             {"ENDBLOCK", {}},
             {"ATTDEF", {"tag", "text", "pos", "height", "rotation"}},
             {"LINE", {"start", "end"}},
@@ -207,6 +207,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                         Dim xrefPath As String = r.Required("xref")
                         btr.XrefPath = xrefPath
                         btr.XrefDatabase = LoadXref(IO.Path.GetDirectoryName(r.Path), xrefPath, cache)
+                        btr.IsOverlay = r.Int("overlay", 0) = 1
                     End If
                     db.BlockTableDirect.AddRecordDirect(btr, r.Handle())
             End Select
@@ -427,7 +428,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
             For Each btr As BlockTableRecord In db.BlockTableDirect.Records.Cast(Of BlockTableRecord)()
                 If btr.IsLayout Then Continue For
-                lines.Add("BLOCK" & Field("name", btr.Name) & If(btr.IsFromExternalReference, Field("xref", btr.XrefPath), "") & Field("handle", btr.pHandle.ToString("X")))
+                lines.Add("BLOCK" & Field("name", btr.Name) & If(btr.IsFromExternalReference, Field("xref", btr.XrefPath) & If(btr.IsOverlay, Field("overlay", "1"), ""), "") & Field("handle", btr.pHandle.ToString("X")))
                 If Not btr.IsFromExternalReference Then
                     For Each e As Entity In btr.Entities
                         lines.AddRange(EntityLines(e))
