@@ -196,6 +196,7 @@ Public Class AppConfig
                 Exit Property
             End If
             My.Settings.AppConfig_WallDistLines_LayerColor = MySet
+            My.Settings.Save()
         End Set
     End Property
 
@@ -213,6 +214,7 @@ Public Class AppConfig
                 Exit Property
             End If
             My.Settings.AppConfig_WallDistLines_LayerLineweight = MySet
+            My.Settings.Save()
         End Set
     End Property
 
@@ -473,8 +475,8 @@ Public Class AppConfig
     End Property
 
     '07_Melderexport
-    <Category("07_Melderexport"), DisplayName("Meldernummernattribute")>
-    <Description("Attribute mit Meldernummern")>
+    <Category("07_Melderexport"), DisplayName("Melderblockfilter")>
+    <Description("Namen der Melderblöcke, die exportiert werden (Platzhalter * und ?, mehrere durch Komma getrennt)")>
     Public Property MLDExport_BlkNameFilter() As String
         Get
             Return My.Settings.AppConfig_MLDExport_BlkNameFilter

@@ -30,6 +30,10 @@ Public Class UC_Main
         pIsInitializing = False
     End Sub
     Public Sub myFinalize()
+        If (pAppConfigFile IsNot Nothing) Then
+            Call pAppConfigFile.myFinalize()
+            pAppConfigFile = Nothing
+        End If
     End Sub
     ''' <summary>
     ''' Border functions ....

@@ -47,18 +47,17 @@ Module mExportBlks
                                                                        True,
                                                                        False,
                                                                        "")
-            ' With no matching blocks the old rows of this drawing are kept, because the delete
-            ' runs only inside this branch.
-            If bSelSet IsNot Nothing AndAlso bSelSet.Count > 0 Then
-                Dim colDBObj As DBObjectCollection = SelectionSet_to_DBObjectCollection(bSelSet, Trans, OpenMode.ForRead)
-                ' Delete and inserts share one SQLite transaction; leaving the Using without
-                ' Commit rolls it back, so old rows survive a failure.
-                Using tr As SQLiteTransaction = dbCon.BeginTransaction
-                    Dim AttributeNames() As String = My.Settings.AppConfig_MLDExport_Attributenames.Split(";".ToCharArray)
-                    Dim delSql As SQLiteCommand = New SQLiteCommand(dbCon)
-                    delSql.CommandText = "DELETE FROM T_MELDER where DWGName = @DWGName"
-                    delSql.Parameters.AddWithValue("@DWGName", FileName)
-                    delSql.ExecuteNonQuery()
+            ' Delete and inserts share one SQLite transaction; leaving the Using without Commit
+            ' rolls it back, so old rows survive a failure. The old rows of this drawing go also
+            ' when it has no matching block left.
+            Using tr As SQLiteTransaction = dbCon.BeginTransaction
+                Dim AttributeNames() As String = My.Settings.AppConfig_MLDExport_Attributenames.Split(";".ToCharArray)
+                Dim delSql As SQLiteCommand = New SQLiteCommand(dbCon)
+                delSql.CommandText = "DELETE FROM T_MELDER where DWGName = @DWGName"
+                delSql.Parameters.AddWithValue("@DWGName", FileName)
+                delSql.ExecuteNonQuery()
+                If bSelSet IsNot Nothing AndAlso bSelSet.Count > 0 Then
+                    Dim colDBObj As DBObjectCollection = SelectionSet_to_DBObjectCollection(bSelSet, Trans, OpenMode.ForRead)
                     For Each blk As BlockReference In colDBObj
                         Dim Meldernummer As String = ""
                         For Each itm As ObjectId In blk.AttributeCollection
@@ -95,10 +94,9 @@ Module mExportBlks
                         delSql.Parameters.AddWithValue("@Meldernummer", Meldernummer)
                         delSql.ExecuteNonQuery()
                     Next
-                    tr.Commit()
-                End Using
-
-            End If
+                End If
+                tr.Commit()
+            End Using
             Trans.Dispose()
             docLock.Dispose()
             dbCon.Close()

@@ -103,10 +103,11 @@ Public Class ExportAndEvaluationTests
         Call New AppLoad.Initialize().DocChanged(Nothing, Nothing)
         plan.Database.Save(plan.Name)
         Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim b As Document
         Try
             ' Under a comma culture the coordinates still go into the SQL with a dot.
             Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            OpenAndSave(WriteDrawing(folder, "b.dwg", ("5/1E", 1.5, 2.25)))
+            b = OpenAndSave(WriteDrawing(folder, "b.dwg", ("5/1E", 1.5, 2.25)))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
@@ -119,6 +120,16 @@ Public Class ExportAndEvaluationTests
         plan.Database.Save(plan.Name)
         Assert.Equal({"120|plan.dwg|MELDER_STD|1.9|5|4", "140|plan.dwg|MELDER_ZWB|2.1|2|2", "150|plan.dwg|MELDER_ZWD|3.1E|70|0",
                       "200|b.dwg|MELDER_STD|5/1E|1.5|2.25"}, DbRows(folder))
+
+        ' b.dwg saved with no detector left: its row goes too.
+        AcApp.DocumentManager.MdiActiveDocument = b
+        Using tr = b.Database.TransactionManager.StartTransaction()
+            tr.GetObject(Handle(b, "200"), OpenMode.ForWrite).Erase()
+            tr.Commit()
+        End Using
+        b.Database.Save(b.Name)
+        Assert.Equal(3, DbRows(folder).Count(Function(r) r.Contains("|plan.dwg|")))
+        Assert.DoesNotContain(DbRows(folder), Function(r) r.Contains("|b.dwg|"))
     End Sub
 
     <Fact>

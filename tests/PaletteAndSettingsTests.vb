@@ -174,9 +174,12 @@ Public Class PaletteAndSettingsTests
             Assert.Equal(1.0, Settings.Default.AppConfig_InsertScalefactor)
             Assert.Equal("1", ValueText(rows("InsertScalefactor")))
 
-            Assert.Null(Edit(rows("InsertScalefactor"), "2"))
-            Settings.Default.Reload()
-            Assert.Equal(2.0, Settings.Default.AppConfig_InsertScalefactor)
+            ' Each valid edit is saved at once: a reload reads it back.
+            For Each valid In {("InsertScalefactor", "2"), ("WallDistLines_LayerColor", "5"), ("WallDistLines_LayerLineweight", "0.7")}
+                Assert.Null(Edit(rows(valid.Item1), valid.Item2))
+                Settings.Default.Reload()
+                Assert.Equal(valid.Item2, ValueText(rows(valid.Item1)))
+            Next
         Finally
             restore()
         End Try
@@ -334,6 +337,7 @@ Public Class PaletteAndSettingsTests
             Assert.True(old.IsDisposed)
             Assert.False(TORTERIOAcConn.IsConnected)
 
+            Assert.Equal("EldeFen loaded", Run("", AddressOf AppLoad.Commands.AppLoad).Trim)
             Dim main = LoadMain()
             Dim ps = Palette()
             Assert.NotSame(old, ps)
