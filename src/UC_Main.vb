@@ -137,8 +137,8 @@ Public Class UC_Main
                     COMB_ConfigFiles.SelectedItem = My.Settings.AppConfig_MldCfgFilename
                 Else
                     ' Falls back to the first file when the workbook in the settings is not among
-                    ' the listed names. A changed index raises COMB_ConfigFiles_SelectedIndexChanged, which
-                    ' saves the file name and reloads the detector types.
+                    ' the listed names. A changed index raises COMB_ConfigFiles_SelectedIndexChanged,
+                    ' which saves the file name and reloads the detector types.
                     COMB_ConfigFiles.SelectedIndex = 0
                 End If
                 Call refreshDetectorDataResult()
