@@ -502,7 +502,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
-    ''' <summary>An old-style 2D polyline (vertices with bulges); the drawing format has no record of its own for it.</summary>
+    ''' <summary>An old-style 2D polyline (vertices with bulges). src/ only tests for the type; no drawing record creates one, so none is saved.</summary>
     Public NotInheritable Class Polyline2d
         Inherits Curve
 
@@ -526,12 +526,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             MyBase.DeepenCopy(forClone)
             pVertices = New List(Of PolyVertex)(pVertices)
         End Sub
-
-        Friend ReadOnly Property Vertices As List(Of PolyVertex)
-            Get
-                Return pVertices
-            End Get
-        End Property
 
         Friend Overrides Function IsClosedCurve() As Boolean
             Return pClosed

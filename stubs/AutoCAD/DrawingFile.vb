@@ -452,9 +452,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Case TypeOf e Is Polyline
                     Dim pl As Polyline = DirectCast(e, Polyline)
                     record = "LWPOLYLINE" & Field("verts", String.Join(";", pl.Vertices.Select(Function(v) N(v.Point.X) & "," & N(v.Point.Y) & "," & N(v.Bulge)))) & Field("closed", If(pl.Closed, "1", "0"))
-                Case TypeOf e Is Polyline2d
-                    Dim p2 As Polyline2d = DirectCast(e, Polyline2d)
-                    record = "LWPOLYLINE" & Field("verts", String.Join(";", p2.Vertices.Select(Function(v) N(v.Point.X) & "," & N(v.Point.Y) & "," & N(v.Bulge)))) & Field("closed", If(p2.Closed, "1", "0"))
                 Case TypeOf e Is Circle
                     Dim c As Circle = DirectCast(e, Circle)
                     record = "CIRCLE" & Field("center", P(c.Center)) & Field("radius", N(c.Radius))
