@@ -128,8 +128,7 @@ Public Class ExportAndEvaluationTests
             tr.Commit()
         End Using
         b.Database.Save(b.Name)
-        Assert.Equal(3, DbRows(folder).Count(Function(r) r.Contains("|plan.dwg|")))
-        Assert.DoesNotContain(DbRows(folder), Function(r) r.Contains("|b.dwg|"))
+        Assert.Equal({"120|plan.dwg|MELDER_STD|1.9|5|4", "140|plan.dwg|MELDER_ZWB|2.1|2|2", "150|plan.dwg|MELDER_ZWD|3.1E|70|0"}, DbRows(folder))
     End Sub
 
     <Fact>
