@@ -104,8 +104,13 @@ Public Class DetectorTests
 
     <Fact>
     Public Sub MainTab_ListsWorkbooks_ImportsTypes_ShowsRadiusByTheSheetsFormulaAndMountType()
-        OnMainTab(Nothing, Nothing,
+        ' The host's working folder is not the add-in's: the default folder setting still finds the shipped workbook.
+        Dim oldDir = Directory.GetCurrentDirectory()
+        Directory.SetCurrentDirectory(Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N"))).FullName)
+        Try
+            OnMainTab(Nothing, Nothing,
             Sub(m)
+                Assert.Equal("", Run("", Sub() m.CMD_ConfigFiles_ListRefresh.PerformClick()))
                 Assert.Equal("Melder.xlsx", CStr(m.COMB_ConfigFiles.Items(0)))
                 Assert.Equal({"MELDER_STD", "MELDER_ZWB", "MELDER_ZWD"}, m.COMB_DetectorTypes.Items.Cast(Of String).ToArray)
                 m.COMB_DetectorTypes.SelectedItem = "MELDER_ZWB"
@@ -120,6 +125,9 @@ Public Class DetectorTests
                 Assert.Equal("STD", m.TXT_DetectorDataResult_Monttype.Text)
                 Assert.Equal("MELDER_STD", Settings.Default.AppConfig_DetectorTypeToCreate)
             End Sub)
+        Finally
+            Directory.SetCurrentDirectory(oldDir)
+        End Try
     End Sub
 
     <Fact>

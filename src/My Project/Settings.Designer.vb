@@ -360,7 +360,7 @@ Namespace My
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
-         Global.System.Configuration.DefaultSettingValueAttribute("./MldConfig")>
+         Global.System.Configuration.DefaultSettingValueAttribute(".\MldConfig")>
         Public Property AppConfig_MldCfgFolder() As String
             Get
                 Return CType(Me("AppConfig_MldCfgFolder"), String)
@@ -408,7 +408,7 @@ Namespace My
 
         <Global.System.Configuration.UserScopedSettingAttribute(),
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),
-         Global.System.Configuration.DefaultSettingValueAttribute("./QryConfig")>
+         Global.System.Configuration.DefaultSettingValueAttribute(".\QryConfig")>
         Public Property AppConfig_QRYCfgFolder() As String
             Get
                 Return CType(Me("AppConfig_QRYCfgFolder"), String)
