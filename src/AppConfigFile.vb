@@ -260,6 +260,8 @@ Public Class AppConfigFile
                         iResultOk = False
                     End If
                 End If
+                ' A rejected workbook is released here; an accepted one stays open for its sheet.
+                If iResultOk = False Then iXlsxPackage.Dispose()
             End If
 
             If iResultOk = True Then

@@ -119,7 +119,7 @@ Public Class AppLoad
         ''' Blocks are exported after each save, to the file name that was just written.
         ''' </summary>
         Public Shared Sub DocSaved(sender As Object, e As Autodesk.AutoCAD.DatabaseServices.DatabaseIOEventArgs)
-            Dim acDoc As Autodesk.AutoCAD.ApplicationServices.Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
+            Dim acDoc As Autodesk.AutoCAD.ApplicationServices.Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.GetDocument(sender)
 
             mExportBlks.ExportBlks(acDoc, e.FileName)
         End Sub
@@ -223,6 +223,7 @@ Public Class AppLoad
                             End If
                         End If
 
+                        RemoveHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.BeginQuit, AddressOf BeginQuit
                         AddHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.BeginQuit, AddressOf BeginQuit
                     Catch ex As System.Exception
                         TORTERIOTools.TORTERIOMessaging.MessageAdd("UserInterface could Not be activated", "TORTERIO.EldeFen.AppLoad.Commands.AppLoad", ex)
@@ -523,6 +524,10 @@ Public Class AppLoad
             Catch ex As System.Exception
                 TORTERIOTools.TORTERIOMessaging.MessageAdd("Error drawing hatches For detectors.", "TORTERIO.EldeFen.AppLoad.Commands.EldeFen_showDetectorHatch", ex)
             Finally
+                If Not acTA Is Nothing Then
+                    acTA.Dispose()
+                    acTA = Nothing
+                End If
                 If Not acDL Is Nothing Then
                     acDL.Dispose()
                     acDL = Nothing
@@ -739,6 +744,7 @@ Public Class AppLoad
             Dim acDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
             Dim acDL As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
             Dim acTA As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
+            Dim acHaRestore As Autodesk.AutoCAD.DatabaseServices.Hatch = Nothing
             Dim succ As Boolean = True
 
             Try
@@ -794,8 +800,10 @@ Public Class AppLoad
                         End If
 
                         ' The erase is committed before the jig starts, so the old hatch is
-                        ' already gone while the user picks the new position.
+                        ' already gone while the user picks the new position. Until the move or
+                        ' the cancel is committed, the Finally puts the old hatch back.
                         acTA.Commit()
+                        acHaRestore = acHa
 
                         acTA.Dispose()
                         acTA = Nothing
@@ -856,6 +864,7 @@ Public Class AppLoad
                                                                   detData.writeEED(acTA, det, acBR.ObjectId, jig.HatchResult.ObjectId))
                                     If succAppObjEED Then
                                         acTA.Commit()
+                                        acHaRestore = Nothing
 
                                         FlushGraphics(acDoc)
                                     Else
@@ -869,6 +878,7 @@ Public Class AppLoad
                                 acTA.AddNewlyCreatedDBObject(acHa, True)
 
                                 acTA.Commit()
+                                acHaRestore = Nothing
 
                                 FlushGraphics(acDoc)
                             End If
@@ -888,6 +898,15 @@ Public Class AppLoad
                 If Not acTA Is Nothing Then
                     acTA.Dispose()
                     acTA = Nothing
+                End If
+                If Not acHaRestore Is Nothing Then
+                    acTA = acDoc.Database.TransactionManager.StartTransaction
+                    getModelSpace(acTA, acDoc.Database, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite).AppendEntity(acHaRestore)
+                    acTA.AddNewlyCreatedDBObject(acHaRestore, True)
+                    acTA.Commit()
+                    acTA.Dispose()
+                    acTA = Nothing
+                    FlushGraphics(acDoc)
                 End If
                 If Not acDL Is Nothing Then
                     acDL.Dispose()

@@ -588,7 +588,8 @@ Public Class AppObjects
                             'Offset-Line
                             Dim fCurve As Curve = fBorderItemCur.getCurve(TrAct)
                             Dim pCurveHandle As String = Hex(fCurve.Handle.Value).ToUpper
-                            Dim pSegIdx As Double = fCurve.GetParameterAtPoint(pLine.EndPoint)
+                            ' A Line's parameter is a length along it; a Line is one segment.
+                            Dim pSegIdx As Double = If(TypeOf fCurve Is DatabaseServices.Line, 0, fCurve.GetParameterAtPoint(pLine.EndPoint))
 
                             'take Integer when parameter from Polyline
                             Dim pSegmentIdx As Integer = CInt(pSegIdx - 0.499999)
@@ -670,6 +671,7 @@ Public Class AppObjects
                         Else
                             pPoly.AddVertexAt(0, New Point2d(pLine.EndPoint.X, pLine.EndPoint.Y), 0, 0, 0)
                         End If
+                        pLine.Dispose()
                         pLine = Nothing
                     Next
 
@@ -714,7 +716,9 @@ Public Class AppObjects
                     End If
 
                     'Offset-Line
-                    If pOffsetObjects IsNot Nothing AndAlso pOffsetObjects.Count > 0 Then
+                    ' Distance lines go with a hatch only: WorldDraw draws, keeps and erases
+                    ' them again only when there is one.
+                    If pHatch IsNot Nothing AndAlso pOffsetObjects IsNot Nothing AndAlso pOffsetObjects.Count > 0 Then
                         ' The lineweight setting is scaled by 100, so 0.25 becomes 25.
                         Dim pLayId As ObjectId = TORTERIOAcTools.createLayer(TrAct, ModSP.Database, My.Settings.AppConfig_WallDistLines_Layer, My.Settings.AppConfig_WallDistLines_LayerColor, -1, CInt(My.Settings.AppConfig_WallDistLines_LayerLineweight * 100), "", True, True, 0)
 
@@ -729,6 +733,7 @@ Public Class AppObjects
                     End If
                 Else
                     'only Circle
+                    pOffsetObjects = Nothing
                     Dim fHatch As New Hatch
                     fHatch.SetHatchPattern(HatchPatternType.PreDefined, pHatchPattern)
                     fHatch.SetDatabaseDefaults()

@@ -438,7 +438,7 @@ Public Class AppToolsInternal
                             If BlTR.IsAnonymous = False AndAlso BlTR.IsAProxy = False AndAlso BlTR.IsFromExternalReference = False AndAlso BlTR.IsFromOverlayReference = False AndAlso BlTR.IsLayout = False Then
                                 getBlockNames.Add(BlTR.Name)
                             End If
-                            BlTabl.Dispose()
+                            BlTR.Dispose()
                         End If
                     End If
                 Next

@@ -19,11 +19,11 @@ Module mExportBlks
     Public Sub ExportBlks(ByVal doc As Document, ByVal FilePath As String)
         Dim Trans As Transaction = Nothing
         Dim docLock As DocumentLock = Nothing
+        Dim dbCon As SQLiteConnection = Nothing
         Try
 
             Dim MelderDBPath As String = combinePathFile(System.IO.Path.GetDirectoryName(FilePath), MelderDBFileName)
             Dim FileName As String = System.IO.Path.GetFileName(FilePath)
-            Dim dbCon As SQLiteConnection
 
             ' The table is created only when the database file is new; an existing file is opened
             ' as it is.
@@ -106,7 +106,10 @@ Module mExportBlks
                 Trans.Dispose()
             End If
             If docLock IsNot Nothing Then
-                docLock = Nothing
+                docLock.Dispose()
+            End If
+            If dbCon IsNot Nothing Then
+                dbCon.Close()
             End If
         End Try
     End Sub

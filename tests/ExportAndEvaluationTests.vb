@@ -129,6 +129,19 @@ Public Class ExportAndEvaluationTests
         End Using
         b.Database.Save(b.Name)
         Assert.Equal({"120|plan.dwg|MELDER_STD|1.9|5|4", "140|plan.dwg|MELDER_ZWB|2.1|2|2", "150|plan.dwg|MELDER_ZWD|3.1E|70|0"}, DbRows(folder))
+        ' Saved while plan.dwg is the active drawing, b.dwg still exports its own blocks (none).
+        AcApp.DocumentManager.MdiActiveDocument = plan
+        b.Database.Save(b.Name)
+        Assert.Equal({"120|plan.dwg|MELDER_STD|1.9|5|4", "140|plan.dwg|MELDER_ZWB|2.1|2|2", "150|plan.dwg|MELDER_ZWD|3.1E|70|0"}, DbRows(folder))
+    End Sub
+
+    <Fact>
+    Public Sub Save_BesideAnEmptyDatabaseFile_ReportsTheErrorAndUnlocksTheDrawing()
+        Dim folder As String = NewFolder()
+        File.WriteAllBytes(Path.Combine(folder, "MelderDB.sqlite"), {})
+        Dim doc = OpenAndSave(WriteDrawing(folder, "a.dwg", ("1", 1, 1)))
+        Assert.Equal("Fehler beim Exportieren von Blöcken/Meldern", Global.TORTERIO.TORTERIOTools.TORTERIOMessaging.Messages.Last().Text)
+        Assert.Equal(0, doc.LockCount)
     End Sub
 
     <Fact>

@@ -254,6 +254,11 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             End Get
         End Property
 
+        ''' <summary>The open document of that database, Nothing when none has it.</summary>
+        Public Function GetDocument(database As Database) As Document
+            Return pDocuments.Find(Function(d) d.Database Is database)
+        End Function
+
         ''' <summary>Loads the drawing file as a new document and makes it the active one.</summary>
         Friend Function Open(path As String, Optional isReadOnly As Boolean = False) As Document
             Dim fullPath As String = System.IO.Path.GetFullPath(path)
