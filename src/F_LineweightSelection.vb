@@ -71,8 +71,8 @@ Public Class F_LineweightSelection
 #Region "set/get value"
     Private pCurrentValue As LineWeightItem = Nothing
     ''' <summary>
-    ''' Must be set before the form is shown: the Shown handler compares against it and fails on
-    ''' Nothing.
+    ''' Set before the form is shown: the Shown handler preselects its row; Nothing preselects
+    ''' none.
     ''' </summary>
     Public Property Value() As LineWeightItem
         Get
@@ -105,7 +105,7 @@ Public Class F_LineweightSelection
             Init()
         End If
 
-        If Me.Visible = True Then
+        If Me.Visible = True AndAlso Not pCurrentValue Is Nothing Then
             For Each row As DataGridViewRow In DGV_ValueList.Rows
                 If Not row.DataBoundItem Is Nothing Then
                     Dim oldLW As LineWeightItem = row.DataBoundItem
@@ -198,7 +198,7 @@ Public Class F_LineweightSelection
             Else
                 'Value is numeric
                 Dim dblVal As Double = Val(LW / 100.0)
-                res = Format(dblVal, "0.00")
+                res = dblVal.ToString("0.00", Globalization.CultureInfo.InvariantCulture)
             End If
             Return res
 

@@ -30,10 +30,10 @@ Public Class F_SubEntSelect
 
 
     ''' <summary>
-    ''' OK starts disabled and is enabled here once a data row is selected; nothing in this form
-    ''' disables it again.
+    ''' OK starts disabled and is enabled here only while a data row is selected.
     ''' </summary>
     Private Sub DGV_SubEntHierarchy_SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DGV_SubEntHierarchy.SelectionChanged
+        Me.CMD_OK.Enabled = False
         If Me.DGV_SubEntHierarchy.SelectedRows.Count = 1 Then
             If TypeOf Me.DGV_SubEntHierarchy.SelectedRows.Item(0).DataBoundItem Is UC_QueryAndReplace.QRYSourceFilterItem.PropGridContent Then
                 Me.CMD_OK.Enabled = True

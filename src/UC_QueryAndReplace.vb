@@ -163,7 +163,8 @@ Public Class UC_QueryAndReplace
             Catch ex As Exception
                 TORTERIOMessaging.MessageAdd("Error selecting an object for filter definition.", "TORTERIO.EldeFen.UC_Main.CMD_selectGeomItem_Click", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
             Finally
-
+                ' A cancelled pick or an error leaves the transaction uncommitted; it ends here.
+                If Not acTrans Is Nothing Then acTrans.Dispose()
             End Try
         Else
             TORTERIOMessaging.MessageAdd("Selected Node is not a main-node.", "TORTERIO.EldeFen.UC_Main.CMD_selectGeomItem_Click", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -332,11 +333,11 @@ Public Class UC_QueryAndReplace
                 For Each NodeDef As QRYDefinition In Me.TREE_GeomReplacements.Nodes
                     'Write Header for Def-Table
                     If Not AllHeadersWritten Then
-                        ' Headers are written once, from the first definition and the first
-                        ' filter, because all instances share the same pXLSXPropNames. If there is
-                        ' no filter node at all, row 2 gets no header and isValidSheet rejects the
-                        ' file on load.
+                        ' Headers are written once, because all instances share the same
+                        ' pXLSXPropNames. The filter header comes from a new filter, so row 2 has it
+                        ' even when no definition has a filter, and isValidSheet accepts the file.
                         NodeDef.writeToExcelHeader(XlsxSheet, XLSXSheetHeaderIndexDef, XLSXSheetDefFirstColIndex)
+                        AllProperitesWritten = New QRYSourceFilterItem().writeToExcelHeader(XlsxSheet, XLSXSheetHeaderIndexFilter, XLSXSheetFilterFirstColIndex)
                         AllHeadersWritten = True
                     End If
                     ' RowIndex starts at 3, so the first definition goes to row 4. For example, a
@@ -565,6 +566,10 @@ Public Class UC_QueryAndReplace
                     End If
                 Loop
 
+            End If
+            ' The package is disposed whether or not a valid sheet was found.
+            If Not XlsxFile Is Nothing Then
+                XlsxFile.Dispose()
             End If
         Catch ex As Exception
             If ShowErrAsCritical Then
@@ -1151,15 +1156,13 @@ Public Class QRYSourceFilterItem
                                                 Case "BYBLOCK"
                                                     Prop.SetValue(newItem.pPropGridContent, Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByBlock, 0))
                                                 ' Case expressions are evaluated in order, so
-                                                ' Short.Parse runs only when the text is neither
-                                                ' BYLAYER nor BYBLOCK. Non-numeric text, or a number
-                                                ' outside the Short range, makes it throw, and the
-                                                ' whole import ends in the Catch of
-                                                ' refreshTreeFromCongig. The case matches only when
+                                                ' Short.TryParse runs only when the text is neither
+                                                ' BYLAYER nor BYBLOCK. The case matches only when
                                                 ' the text equals its parsed form: "7" sets ACI 7,
-                                                ' while "07" falls through and leaves the colour
-                                                ' unset.
-                                                Case Short.Parse(objCell.ToString.ToUpper).ToString
+                                                ' while "07", non-numeric text such as a true
+                                                ' colour's "255,0,0", or a number outside the Short
+                                                ' range falls through and leaves the colour unset.
+                                                Case If(Short.TryParse(objCell.ToString.ToUpper, 0), Short.Parse(objCell.ToString.ToUpper).ToString, "")
                                                     Prop.SetValue(newItem.pPropGridContent, Autodesk.AutoCAD.Colors.Color.FromColorIndex(Autodesk.AutoCAD.Colors.ColorMethod.ByAci, Short.Parse(objCell.ToString.ToUpper)))
                                                 Case Else
                                                     Debug.Print("")

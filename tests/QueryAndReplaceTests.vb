@@ -222,13 +222,16 @@ Public Class QueryAndReplaceTests
 
     <Fact>
     Public Sub Filters_TakeEachKindOfEntity_AndThePickedNestingLevel()
-        OpenRulesDrawing()
+        Dim doc = OpenRulesDrawing()
         WithRules(AddressOf StartBook,
             Sub(uc, folder)
                 Run("", Sub() uc.CMD_ConfigFiles_ListRefresh.PerformClick())
                 Dim def As TreeNode = uc.TREE_GeomReplacements.Nodes(0)
                 Pick(uc, def, "300/211/201", Level(-1))
+                Pick(uc, def, "")
                 Assert.Equal(0, def.Nodes.Count)
+                ' Neither the cancelled dialog nor the cancelled pick leaves a transaction open.
+                Assert.Null(GetType(Database).GetProperty("TopTransaction", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(doc.Database))
                 For Each row In {0, 1, 2}
                     Pick(uc, def, "300/211/201", Level(row))
                 Next
@@ -245,6 +248,28 @@ Public Class QueryAndReplaceTests
                     "BlockReference (PLAN_XREF / 0): GeomTypeName=BlockReference; GeomTypeSubName=PLAN_XREF; GeomTypeSubContent=; LayerFilter=0; GeomSize=1; GeomArea=-1; isXRef=True; isOverlay=False; GeomColor=BYLAYER; GeomLineweight=byLayer; GeomLinetype=ByLayer; GeomTransparency=byLayer"},
                     def.Nodes.Cast(Of TreeNode).Select(AddressOf Props).ToArray)
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub UnderACommaCulture_APickedLineweightIsPreselectedInTheDialog()
+        OpenRulesDrawing()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            WithRules(AddressOf StartBook,
+                Sub(uc, folder)
+                    Run("", Sub() uc.CMD_ConfigFiles_ListRefresh.PerformClick())
+                    Pick(uc, uc.TREE_GeomReplacements.Nodes(0), "301")
+                    Dim preselected As String = Nothing
+                    EditInDialog(uc.PG_SourceObjectFilter, "GeomLineweight", Sub(f)
+                                                                                 preselected = String.Join(",", AllControls(Of DataGridView)(f).Single().SelectedRows.Cast(Of DataGridViewRow).Select(Function(r) r.DataBoundItem.ToString))
+                                                                                 AllControls(Of Button)(f).First(Function(b) b.Text = "Cancel").PerformClick()
+                                                                             End Sub)
+                    Assert.Equal("0.50", preselected)
+                End Sub)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -277,6 +302,38 @@ Public Class QueryAndReplaceTests
                 Dim out As String = Run("", Sub() uc.CMD_ConfigFiles_ListRefresh.PerformClick())
                 Assert.Contains("No valid sheet (for QRY) in XLSX-file found", out)
                 Assert.Equal(0, uc.TREE_GeomReplacements.Nodes.Count)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FilterWithATrueColourAndNoLineweight_LoadsAndTakesALineweight()
+        WithRules(Sub(ws)
+                      StartBook(ws)
+                      ws.Cells(2, 4).Value = "GeomColor"
+                      ws.Cells(5, 3).Value = "Line"
+                      ws.Cells(5, 4).Value = "255,0,0"
+                  End Sub,
+            Sub(uc, folder)
+                Assert.Equal("", Run("", Sub() uc.CMD_ConfigFiles_ListRefresh.PerformClick()))
+                Assert.Equal("Line (*)", uc.TREE_GeomReplacements.Nodes(0).Nodes(0).Text)
+                ' The filter has no lineweight; the dialog still opens and takes one.
+                uc.TREE_GeomReplacements.SelectedNode = uc.TREE_GeomReplacements.Nodes(0).Nodes(0)
+                Assert.Equal("0.35", EditInDialog(uc.PG_SourceObjectFilter, "GeomLineweight", Sub(f)
+                                                                              Dim g = AllControls(Of DataGridView)(f).Single()
+                                                                              g.Focus()
+                                                                              g.CurrentCell = g.Rows.Cast(Of DataGridViewRow).First(Function(r) r.DataBoundItem.ToString = "0.35").Cells(0)
+                                                                              AllControls(Of Button)(f).First(Function(b) b.Text = "OK").PerformClick()
+                                                                          End Sub))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DefinitionWithoutFilters_SavedFileLoadsAgain()
+        WithRules(AddressOf StartBook,
+            Sub(uc, folder)
+                Run("", Sub() uc.CMD_ConfigFiles_ListRefresh.PerformClick())
+                Assert.Equal("", SaveAs(uc, Nothing))
+                Assert.Equal("Start", uc.TREE_GeomReplacements.Nodes.Cast(Of TreeNode).Single().Text)
             End Sub)
     End Sub
 
