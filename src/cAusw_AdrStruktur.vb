@@ -16,9 +16,10 @@ Public Class cAusw_AdrStruktur
         Try
             Dim Cmd As SQLiteCommand
             Cmd = New SQLiteCommand(db)
+            ' Sorted by the group text, then by the address as a number, so "2/10" follows "2/9".
             Dim SqlStr As String = "select *,'' as Kommentar  " & vbCr & _
                 "from T_Melder " & vbCr & _
-                "Order by Meldernummer ASC"
+                "Order by substr(Meldernummer, 1, instr(Meldernummer, '/')), cast(substr(Meldernummer, instr(Meldernummer, '/') + 1) as integer), Meldernummer ASC"
 
             Cmd.CommandText = SqlStr
             Dim da As New SQLiteDataAdapter(Cmd)
@@ -30,6 +31,8 @@ Public Class cAusw_AdrStruktur
                 tmpTable = ds.Tables(0)
                 Dim LastMaster As String = ""
                 Dim LastAdr As String = ""
+                ' Index of the last row with "/", the previous member that a finding names.
+                Dim LastRow As Integer = -1
                 Dim returnTable As DataTable
                 returnTable = tmpTable.Clone
                 For i = 0 To tmpTable.Rows.Count - 1
@@ -47,19 +50,19 @@ Public Class cAusw_AdrStruktur
                                 Else
                                     'bei wiederholende Positionen gibt es darauf eine Warnung
                                     'muss nicht fortlaufend sein
-                                    tmpTable.Rows(i - 1)("Kommentar") = "Nicht fortlaufende Nummerierung(" & tmpTable.Rows(i)("Meldernummer").ToString & ")"
-                                    tmpTable.Rows(i)("Kommentar") = "Nicht fortlaufende Nummerierung(" & tmpTable.Rows(i - 1)("Meldernummer").ToString & ")"
-                                    returnTable.ImportRow(tmpTable.Rows(i - 1))
+                                    tmpTable.Rows(LastRow)("Kommentar") = "Nicht fortlaufende Nummerierung(" & tmpTable.Rows(i)("Meldernummer").ToString & ")"
+                                    tmpTable.Rows(i)("Kommentar") = "Nicht fortlaufende Nummerierung(" & tmpTable.Rows(LastRow)("Meldernummer").ToString & ")"
+                                    returnTable.ImportRow(tmpTable.Rows(LastRow))
                                     returnTable.ImportRow(tmpTable.Rows(i))
                                 End If
                             Else
                                 'neue Gruppe
-                                If i > 0 Then
-                                    ' The group changed, so the previous row must have closed its
-                                    ' group with "E".
-                                    If tmpTable.Rows(i - 1)("Meldernummer").ToString.EndsWith("E") = False Then
-                                        tmpTable.Rows(i - 1)("Kommentar") = "E fehlt"
-                                        returnTable.ImportRow(tmpTable.Rows(i - 1))
+                                If LastRow >= 0 Then
+                                    ' The group changed, so the previous group member must have
+                                    ' closed its group with "E".
+                                    If tmpTable.Rows(LastRow)("Meldernummer").ToString.EndsWith("E") = False Then
+                                        tmpTable.Rows(LastRow)("Kommentar") = "E fehlt"
+                                        returnTable.ImportRow(tmpTable.Rows(LastRow))
                                     End If
                                 End If
                                 ' E is stripped so a single-detector group such as "4/1E" passes.
@@ -72,6 +75,7 @@ Public Class cAusw_AdrStruktur
 
                             LastMaster = newMaster
                             LastAdr = newAdr
+                            LastRow = i
                         Catch ex As Exception
 
                         End Try

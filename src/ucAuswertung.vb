@@ -18,13 +18,16 @@ Public Class ucAuswertung
 
         ' The database must lie in the drawing's folder under this fixed name.
         Dim DBPathName As String = Path.Combine(Path.GetDirectoryName(acDoc.Name), "MelderDB.sqlite")
-        If File.Exists(DBPathName) Then
+        If Me.cmbQuery.SelectedItem Is Nothing Then
+            MsgBox("Keine Abfrage ausgewählt.")
+        ElseIf File.Exists(DBPathName) Then
             Dim DBConn As SQLiteConnection = New SQLiteConnection("Data Source=" & DBPathName & "")
             DBConn.Open()
 
             ' Every combo item is a cTORTERIOAuswertung, and the grid shows whatever table it
             ' returns.
             Dim res As Data.DataTable = CType(Me.cmbQuery.SelectedItem, cTORTERIOAuswertung).GetList(DBConn)
+            DBConn.Dispose()
             Me.dg_Erg.DataSource = res
         Else
             MsgBox("Keine Datenbank zur Zeichnung vorhanden.")
@@ -55,8 +58,9 @@ Public Class ucAuswertung
         Try
 
             Dim relPath As String = CStr(dr("DWGName"))
-            ' DWGName is stored relative to the folder of the current drawing.
-            Dim absPath As String = IO.Path.Combine(IO.Path.GetDirectoryName(TORTERIOAcConn.AcadDocument_Current.Name), relPath)
+            ' DWGName is stored relative to the folder of the current drawing; an empty one stays
+            ' empty, so GetDrawing asks about the missing drawing name.
+            Dim absPath As String = If(relPath = "", "", IO.Path.Combine(IO.Path.GetDirectoryName(TORTERIOAcConn.AcadDocument_Current.Name), relPath))
             If GetDrawing(absPath) Then
                 '2. In Modellbereich wechseln
                 Dim acDoc As Document = TORTERIOAcConn.AcadDocument_Current
@@ -137,7 +141,8 @@ Public Class ucAuswertung
 
     Private Function GetDrawing(ByVal dwgname As String) As Boolean
         Try
-            ' Any exception is swallowed and the result stays False, so the caller skips the zoom.
+            ' On any exception the error is shown and the result stays False, so the caller skips
+            ' the zoom.
             GetDrawing = False
 
             If dwgname = String.Empty Then
@@ -175,7 +180,7 @@ Public Class ucAuswertung
 
 
         Catch ex As Exception
-
+            MsgBox("Fehler beim Öffnen der Zeichnung" & vbCrLf & ex.Message)
         End Try
     End Function
 End Class

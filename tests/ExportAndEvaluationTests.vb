@@ -152,13 +152,20 @@ Public Class ExportAndEvaluationTests
         OpenAndSave(WriteDrawing(NewFolder(), "checks.dwg",
                                  ("1/1", 0, 0), ("1/2", 10, 0), ("1/4E", 20, 0),
                                  ("2/2", 0, 10), ("2/3E", 10, 10),
-                                 ("3/1", 0, 20), ("3/2", 10, 20), ("4/1E", 0, 30),
+                                 ("3/1", 0, 20), ("3/2", 10, 20), ("35", 60, 20), ("4/1E", 0, 30),
+                                 ("5/1", 0, 50), ("5/2", 10, 50), ("5/3", 20, 50), ("5/4", 30, 50), ("5/5", 40, 50),
+                                 ("5/6", 50, 50), ("5/7", 60, 50), ("5/8", 70, 50), ("5/9", 80, 50), ("5/10E", 90, 50),
                                  ("7", 40, 0), ("7", 60, 0),
                                  ("8", 40, 10), ("9", 40.05, 10),
                                  ("97", 0, 40), ("98", 0.1, 40)))
         Dim ui = EvaluationsTab()
+        ui.cmbQuery.SelectedIndex = -1
+        Dim seen = AnswerNextDialog(AddressOf PressFirstButton)
+        ui.cmdStartQuery.PerformClick()
+        Assert.Contains("Keine Abfrage ausgewählt.", seen())
         Assert.Equal({"7|2"}, RunCheck(ui, "Doppelte Melder", "Meldernummer", "count(meldernummer)"))
-        ' A gap flags both sides; group 2 starts with 2; group 3 ends without E; the one-detector group 4 passes.
+        ' A gap flags both sides; group 2 starts with 2; group 3 ends without E (35 between it and group 4 is no
+        ' member); the one-detector group 4 passes, and so does group 5 counting to 10.
         Assert.Equal({"1/2|Nicht fortlaufende Nummerierung(1/4E)", "1/4E|Nicht fortlaufende Nummerierung(1/2)",
                       "2/2|Gruppe beginnt nicht mit 1", "3/2|E fehlt"}, RunCheck(ui, "Adress Struktur", "Meldernummer", "Kommentar"))
         ' Each close pair is found from both sides; exactly 0.1 apart is not close.
