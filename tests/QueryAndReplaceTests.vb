@@ -231,7 +231,7 @@ Public Class QueryAndReplaceTests
                 Pick(uc, def, "")
                 Assert.Equal(0, def.Nodes.Count)
                 ' Neither the cancelled dialog nor the cancelled pick leaves a transaction open.
-                Assert.Null(GetType(Database).GetProperty("TopTransaction", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(doc.Database))
+                Assert.Empty(doc.Database.Transactions)
                 For Each row In {0, 1, 2}
                     Pick(uc, def, "300/211/201", Level(row))
                 Next
