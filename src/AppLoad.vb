@@ -849,12 +849,14 @@ Public Class AppLoad
                                     BlockRefMove(acTA, acBR, resP.Value)
 
                                     If My.Settings.AppConfig_CoverArea_DestAtt.Trim.Length > 0 Then
-                                        ' Only the cover area is written here. The format defaults
-                                        ' to "0.00", so an area of 12.345 is written as "12.35".
+                                        ' The format defaults to "0.00", so an area of 12.345 is
+                                        ' written as "12.35".
                                         Dim formatStr As String = "0.00"
                                         If My.Settings.AppConfig_CoverArea_Format.Trim.Length > 0 Then formatStr = My.Settings.AppConfig_CoverArea_Format.Trim
                                         BlockRefSetAttValue(acTA, acBR.AttributeCollection, My.Settings.AppConfig_CoverArea_DestAtt, Format(jig.Area, formatStr))
                                     End If
+                                    ' The shortest ray is rewritten too, as when the detector was placed.
+                                    If My.Settings.AppConfig_MinLenRay_DestAtt.Trim.Length > 0 Then BlockRefSetAttValue(acTA, acBR.AttributeCollection, My.Settings.AppConfig_MinLenRay_DestAtt, DetectorJIG.BlockDrawJig.MinLenStr(jig.MinLen))
 
                                     '??Identifikation Melder über EED im Block vermerkt
                                     Dim detData As AppConfigFile.DetectorType.EEDdata = AppConfigFile.DetectorType.EEDdata.createEEDFromBlRefGeom(det, acTA, acBR.ObjectId)

@@ -369,6 +369,8 @@ Public Class DetectorTests
                 Assert.True(newHatch.Loops(0).IsCircle)
                 Assert.Equal(6.75, newHatch.Loops(0).Radius)
                 Assert.Equal((Math.PI * 6.75 * 6.75).ToString("0.00"), Att(doc, br, "FLAECHE"))
+                ' No wall in reach any more: the shortest ray is the radius (it was 3 at 3,5).
+                Assert.Equal("6.75", Att(doc, br, "STRAHL"))
                 Assert.Equal(EEDId(br), EEDId(newHatch))
                 Assert.NotEqual(oldId, EEDId(br))
                 Assert.Equal(50.0, CDbl(br.GetXDataForApplication(EEDApp).AsArray()(4).Value))
