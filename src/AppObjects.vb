@@ -35,18 +35,18 @@ Public Class AppObjects
         ''' with Radius 3 accept X from -3 to 13 and Y from -3 to 5.
         ''' </summary>
         Public Function isPntInExtents(ByRef Pnt As Point3d, Radius As Double) As Boolean
-            Dim playExtends As Boolean = False
+            Dim isInExtents As Boolean = False
             If Pnt.X >= pCurveExtents.MinPoint.X - Radius Then
                 If Pnt.X <= pCurveExtents.MaxPoint.X + Radius Then
                     If Pnt.Y >= pCurveExtents.MinPoint.Y - Radius Then
                         If Pnt.Y <= pCurveExtents.MaxPoint.Y + Radius Then
-                            playExtends = True
+                            isInExtents = True
                         End If
                     End If
                 End If
             End If
 
-            Return playExtends
+            Return isInExtents
         End Function
 
         Public Function getCurve(TrAct As Transaction) As Curve
@@ -113,8 +113,7 @@ Public Class AppObjects
             Dim fBorderObjs As New List(Of BorderItem)
             If BorderItems IsNot Nothing Then
                 For Each vBorderItem In BorderItems
-                    Dim pIsInExtends As Boolean = vBorderItem.isPntInExtents(pInsertPnt, pRadius)
-                    If pIsInExtends Then
+                    If vBorderItem.isPntInExtents(pInsertPnt, pRadius) Then
                         Dim pLine As New Line(pInsertPnt, pInsertPnt)
                         Dim pIntersectPoints As Point3dCollection = Nothing
                         Dim pAngle As Double = My.Settings.AppConfig_Detector_HatchSegmentationAngle / 180 * Math.PI
@@ -156,8 +155,7 @@ Public Class AppObjects
                         Dim pIntersectPoints As New Point3dCollection
                         vLine.IntersectWith(vBorderItem.getCurve(TrAct), Intersect.OnBothOperands, New Plane, pIntersectPoints, IntPtr.Zero, IntPtr.Zero)
                         If pIntersectPoints IsNot Nothing AndAlso pIntersectPoints.Count > 0 Then
-                            For Each vPnt0 As Object In pIntersectPoints
-                                Dim vPnt As Point3d = CType(vPnt0, Point3d)
+                            For Each vPnt As Point3d In pIntersectPoints
                                 Dim fDist As Double = pInsertPnt.DistanceTo(vPnt)
                                 ' fDist > 0 drops a hit at the detector itself. The ray shrinks on
                                 ' each accepted hit, so it ends at the nearest hit whatever order
@@ -358,11 +356,11 @@ Public Class AppObjects
             ''' becomes "78.54".
             ''' </summary>
             Public Shared Function AreaStr(AreaValue As Double) As String
-                Dim playStr As String = "0.00"
+                Dim formatStr As String = "0.00"
                 If My.Settings.AppConfig_CoverArea_Format.Trim.Length > 0 Then
-                    playStr = My.Settings.AppConfig_CoverArea_Format.Trim
+                    formatStr = My.Settings.AppConfig_CoverArea_Format.Trim
                 End If
-                Return Format(AreaValue, playStr)
+                Return Format(AreaValue, formatStr)
             End Function
 
             Public ReadOnly Property MinLen As Double
@@ -372,23 +370,22 @@ Public Class AppObjects
             End Property
 
             Public Shared Function MinLenStr(MinDistValue As Double) As String
-                Dim playStr As String = "0.00"
+                Dim formatStr As String = "0.00"
                 If My.Settings.AppConfig_MinLenRay_Format.Trim.Length > 0 Then
-                    playStr = My.Settings.AppConfig_MinLenRay_Format.Trim
+                    formatStr = My.Settings.AppConfig_MinLenRay_Format.Trim
                 End If
-                Return Format(MinDistValue, playStr)
+                Return Format(MinDistValue, formatStr)
             End Function
 
             Protected Overrides Function Sampler(ByVal prompts As JigPrompts) As SamplerStatus
-                Dim Opts As JigPromptPointOptions = pOpts
-                Dim PromptPointResult1 As PromptPointResult = prompts.AcquirePoint(Opts)
+                Dim pointRes As PromptPointResult = prompts.AcquirePoint(pOpts)
 
                 ' Returning NoChange for an unchanged point avoids recasting all rays when the
                 ' cursor has not moved.
-                If PromptPointResult1.Value.IsEqualTo(pBasePt) Then
+                If pointRes.Value.IsEqualTo(pBasePt) Then
                     Return SamplerStatus.NoChange
                 Else
-                    pBasePt = PromptPointResult1.Value
+                    pBasePt = pointRes.Value
                 End If
 
                 Return SamplerStatus.OK
@@ -475,12 +472,10 @@ Public Class AppObjects
                 Dim fBorderObjs As New List(Of BorderItem)
                 If pBorderObjs IsNot Nothing Then
                     For Each vBorderItem In pBorderObjs
-                        Dim pIsInExtents As Boolean = vBorderItem.isPntInExtents(Pnt, pRadius)
-                        If pIsInExtents Then
+                        If vBorderItem.isPntInExtents(Pnt, pRadius) Then
                             Dim pLine As New Line(Pnt, Pnt)
                             Dim pIntersectPoints As Point3dCollection = Nothing
-                            Dim pAngle As Double = pHatchSegAngle
-                            For i As Double = 0 To Math.PI * 2 Step pAngle
+                            For i As Double = 0 To Math.PI * 2 Step pHatchSegAngle
                                 pLine.EndPoint = AppToolsInternal.getPolarPoint(Pnt, i, pRadius)
                                 pIntersectPoints = New Point3dCollection
                                 vBorderItem.getCurve(TrAct).IntersectWith(pLine, Intersect.OnBothOperands, New Plane, pIntersectPoints, IntPtr.Zero, IntPtr.Zero)
@@ -502,12 +497,10 @@ Public Class AppObjects
                 Dim fBorderIgnoreObjs As New List(Of BorderItem)
                 If pBorderIgnoreObjs IsNot Nothing Then
                     For Each vBorderItem In pBorderIgnoreObjs
-                        Dim pIsInExtents As Boolean = vBorderItem.isPntInExtents(Pnt, pRadius)
-                        If pIsInExtents Then
+                        If vBorderItem.isPntInExtents(Pnt, pRadius) Then
                             Dim pLine As New Line(Pnt, Pnt)
                             Dim pIntersectPoints As Point3dCollection = Nothing
-                            Dim pAngle As Double = pHatchSegAngle
-                            For i As Double = 0 To Math.PI * 2 Step pAngle
+                            For i As Double = 0 To Math.PI * 2 Step pHatchSegAngle
                                 pLine.EndPoint = AppToolsInternal.getPolarPoint(Pnt, i, pRadius)
                                 pIntersectPoints = New Point3dCollection
                                 vBorderItem.getCurve(TrAct).IntersectWith(pLine, Intersect.OnBothOperands, New Plane, pIntersectPoints, IntPtr.Zero, IntPtr.Zero)
@@ -532,16 +525,14 @@ Public Class AppObjects
                     ' Distance lines and their segment keys are rebuilt for each cursor position.
                     pOffsetObjects = Nothing
                     pOffsetSegmentInfos = Nothing
-                    Dim pAngle As Double = pHatchSegAngle
-                    For pWinkel As Double = 0 To Math.PI * 2 Step pAngle
+                    For pWinkel As Double = 0 To Math.PI * 2 Step pHatchSegAngle
                         Dim pLine As New Line(Pnt, AppToolsInternal.getPolarPoint(Pnt, pWinkel, pRadius))
                         Dim fBorderItemCur As BorderItem = Nothing
                         For Each vBorderItem In fBorderObjs
                             Dim pIntersectPoints As New Point3dCollection
                             pLine.IntersectWith(vBorderItem.getCurve(TrAct), Intersect.OnBothOperands, New Plane, pIntersectPoints, IntPtr.Zero, IntPtr.Zero)
                             If pIntersectPoints IsNot Nothing AndAlso pIntersectPoints.Count > 0 Then
-                                For Each vPnt0 As Object In pIntersectPoints
-                                    Dim vPnt As Point3d = CType(vPnt0, Point3d)
+                                For Each vPnt As Point3d In pIntersectPoints
 
                                     'check Point On border or not
                                     Dim PntIsOnBorder As Boolean = False
@@ -625,7 +616,6 @@ Public Class AppObjects
                                         pIsLineSegmentOkay = False
                                     End If
                                 ElseIf TypeOf fCurve Is DatabaseServices.Polyline2d Then
-                                    Dim fPoly2d As DatabaseServices.Polyline2d = CType(fCurve, DatabaseServices.Polyline2d)
                                     pIsLineSegmentOkay = False
                                 End If
                                 If pIsLineSegmentOkay Then
