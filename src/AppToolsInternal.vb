@@ -18,14 +18,14 @@ Public Class AppToolsInternal
     Friend Shared Function delAllBySelSet(ByRef SelSet As SelectionSet) As Boolean
         delAllBySelSet = True
         If (SelSet Is Nothing = False) AndAlso (SelSet.Count > 0) Then
-            Using TrSolid As Transaction = SelSet(0).ObjectId.Database.TransactionManager.StartTransaction()
+            Using TrAct As Transaction = SelSet(0).ObjectId.Database.TransactionManager.StartTransaction()
                 Try
                     For Each ID As ObjectId In SelSet.GetObjectIds()
                         If ID.IsValid AndAlso ID.IsErased = False Then
-                            TrSolid.GetObject(ID, OpenMode.ForWrite).Erase()
+                            TrAct.GetObject(ID, OpenMode.ForWrite).Erase()
                         End If
                     Next
-                    TrSolid.Commit()
+                    TrAct.Commit()
                 Catch ex As Exception
                     TORTERIOTools.TORTERIOMessaging.MessageAdd("Error deleting objects.", "TORTERIO.EldeFen.AppToolsInternal.delAllBySelSet", ex)
                     delAllBySelSet = False
@@ -368,7 +368,7 @@ Public Class AppToolsInternal
     Private Shared Sub setCopiedEntsProperties(ByRef Ent As Autodesk.AutoCAD.DatabaseServices.Entity, ByRef DestLayID As ObjectId)
         If DestLayID.IsValid AndAlso DestLayID.IsErased = False Then Ent.LayerId = DestLayID
         If Ent.ColorIndex <> 256 Then Ent.ColorIndex = 256 'ByLayer
-        If Ent.LineWeight <> -1 Then Ent.LineWeight = CType(-1, Autodesk.AutoCAD.DatabaseServices.LineWeight) 'ByLayer
+        If Ent.LineWeight <> LineWeight.ByLayer Then Ent.LineWeight = LineWeight.ByLayer
         If (Ent.Linetype.ToUpper <> "BYLAYER") Then Ent.Linetype = "byLayer"
         If Ent.Transparency.IsByLayer = False Then Ent.Transparency = New Autodesk.AutoCAD.Colors.Transparency(Autodesk.AutoCAD.Colors.TransparencyMethod.ByLayer)
     End Sub
@@ -509,57 +509,57 @@ Public Class AppToolsInternal
         Dim ed As Editor = AcadDoc.Editor
         Dim TrAct As Transaction = Nothing
         Try
-            Dim DoorSelEnt As Entity = Nothing
-            Dim DoorDat As AppConfigFile.DetectorType.EEDdata = Nothing
-            Dim doorPEO As PromptEntityOptions = New PromptEntityOptions("Melder wählen (Block oder Schraffur): ")
-            doorPEO.SetRejectMessage("Ungültiger Objekttyp")
-            doorPEO.AddAllowedClass(GetType(Hatch), True)
-            doorPEO.AddAllowedClass(GetType(BlockReference), True)
-            doorPEO.AllowNone = False
+            Dim DetectorSelEnt As Entity = Nothing
+            Dim DetectorDat As AppConfigFile.DetectorType.EEDdata = Nothing
+            Dim detectorPEO As PromptEntityOptions = New PromptEntityOptions("Melder wählen (Block oder Schraffur): ")
+            detectorPEO.SetRejectMessage("Ungültiger Objekttyp")
+            detectorPEO.AddAllowedClass(GetType(Hatch), True)
+            detectorPEO.AddAllowedClass(GetType(BlockReference), True)
+            detectorPEO.AllowNone = False
 
-            Dim DoorentSel As PromptEntityResult
+            Dim DetectorEntSel As PromptEntityResult
             Do
-                DoorentSel = ed.GetEntity(doorPEO)
-                If DoorentSel Is Nothing = False Then
-                    If DoorentSel.Status = PromptStatus.OK AndAlso DoorentSel.ObjectId.IsValid Then
+                DetectorEntSel = ed.GetEntity(detectorPEO)
+                If DetectorEntSel Is Nothing = False Then
+                    If DetectorEntSel.Status = PromptStatus.OK AndAlso DetectorEntSel.ObjectId.IsValid Then
                         If TrAct Is Nothing Then TrAct = AcadDoc.Database.TransactionManager.StartTransaction()
-                        Dim UnknownDBObj As DBObject = TrAct.GetObject(DoorentSel.ObjectId, OpenMode.ForRead)
+                        Dim UnknownDBObj As DBObject = TrAct.GetObject(DetectorEntSel.ObjectId, OpenMode.ForRead)
                         ' The prompt allows only Hatch and BlockReference, so the object is always
                         ' an Entity.
                         Dim coreEnt As Entity = UnknownDBObj
                         Dim htchDat As AppConfigFile.DetectorType.EEDdata = AppConfigFile.DetectorType.EEDdata.createEEDdataItemFromEED(coreEnt)
                         If htchDat Is Nothing = False Then
-                            DoorSelEnt = UnknownDBObj
-                            DoorDat = htchDat
+                            DetectorSelEnt = UnknownDBObj
+                            DetectorDat = htchDat
                         End If
-                    ElseIf DoorentSel.Status <> PromptStatus.OK Then
+                    ElseIf DetectorEntSel.Status <> PromptStatus.OK Then
                         Exit Do
                     End If
                 Else
                     Exit Do
                 End If
-                If DoorSelEnt Is Nothing = False Then
+                If DetectorSelEnt Is Nothing = False Then
                     Exit Do
                 Else
                     ed.WriteMessage(vbNewLine & "Gewähltes Objekt kein Melder bzw. keine Melder-Deckungsschraffur..." & vbNewLine)
                 End If
             Loop
 
-            If DoorSelEnt Is Nothing = False Then
+            If DetectorSelEnt Is Nothing = False Then
                 If TrAct Is Nothing Then TrAct = AcadDoc.Database.TransactionManager.StartTransaction()
-                'get other ents with same door-id
-                Dim DoorEntsSel As SelectionSet = TORTERIOAcTools.getSelectionSet_ByEEDAppName(ed, My.Settings.AppConfig_EEDAppName_MelderHatch, False, "")
-                If DoorEntsSel Is Nothing = False AndAlso DoorEntsSel.Count > 0 Then
-                    For Each ID As ObjectId In DoorEntsSel.GetObjectIds
-                        If ID.IsValid AndAlso ID.IsErased = False AndAlso ID <> DoorSelEnt.ObjectId Then
+                'get other ents with same detector-id
+                Dim DetectorEntsSel As SelectionSet = TORTERIOAcTools.getSelectionSet_ByEEDAppName(ed, My.Settings.AppConfig_EEDAppName_MelderHatch, False, "")
+                If DetectorEntsSel Is Nothing = False AndAlso DetectorEntsSel.Count > 0 Then
+                    For Each ID As ObjectId In DetectorEntsSel.GetObjectIds
+                        If ID.IsValid AndAlso ID.IsErased = False AndAlso ID <> DetectorSelEnt.ObjectId Then
                             Dim UnknownObj As DBObject = TrAct.GetObject(ID, OpenMode.ForRead)
                             Dim otherEnt As Entity = UnknownObj
                             Dim htchDat As AppConfigFile.DetectorType.EEDdata = AppConfigFile.DetectorType.EEDdata.createEEDdataItemFromEED(otherEnt)
                             ' Only the first partner with the same ID is taken; any further
                             ' matches are ignored.
-                            If htchDat Is Nothing = False AndAlso htchDat.ID = DoorDat.ID Then
+                            If htchDat Is Nothing = False AndAlso htchDat.ID = DetectorDat.ID Then
                                 selectMelder = New ObjectIdCollection
-                                selectMelder.Add(DoorSelEnt.ObjectId)
+                                selectMelder.Add(DetectorSelEnt.ObjectId)
                                 selectMelder.Add(ID)
                                 Exit For
                             End If
