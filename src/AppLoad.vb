@@ -440,7 +440,6 @@ Public Class AppLoad
                 Dim dBlRefIdsZWB As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = Nothing
                 If succ Then
                     Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet
-                    Dim tmp As String = Join(AppConfigFile.sharedInstance.getDetectorNamesZWB.ToArray, ",")
                     selSet = getSelectionSet_ByBlockNames(acDoc.Editor, Join(AppConfigFile.sharedInstance.getDetectorNamesZWB.ToArray, ","), "*", True)
                     If Not selSet Is Nothing Then
                         If selSet.Count > 0 Then
@@ -464,8 +463,8 @@ Public Class AppLoad
                 If succ Then
                     ' Existing hatches on the three detector hatch layers are deleted before
                     ' redrawing, so repeated runs do not stack hatches on top of each other.
-                    Dim hatchLayerFileters As String = My.Settings.AppConfig_DetectorSTD_HatchLayer & "," & My.Settings.AppConfig_DetectorZWB_HatchLayer & "," & My.Settings.AppConfig_DetectorZWD_HatchLayer
-                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByObjectType(acDoc.Editor, "HATCH", hatchLayerFileters, True)
+                    Dim hatchLayerFilters As String = My.Settings.AppConfig_DetectorSTD_HatchLayer & "," & My.Settings.AppConfig_DetectorZWB_HatchLayer & "," & My.Settings.AppConfig_DetectorZWD_HatchLayer
+                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByObjectType(acDoc.Editor, "HATCH", hatchLayerFilters, True)
                     If Not selSet Is Nothing Then
                         If selSet.Count > 0 Then
                             succ = delAllBySelSet(selSet)
@@ -552,10 +551,10 @@ Public Class AppLoad
 
                 If succ Then
                     '?alle MelderHatches in bestimmten Layer(n) löschen
-                    Dim hatchLayerFileters As String = My.Settings.AppConfig_DetectorSTD_HatchLayer & "," & My.Settings.AppConfig_DetectorZWB_HatchLayer & "," & My.Settings.AppConfig_DetectorZWD_HatchLayer
+                    Dim hatchLayerFilters As String = My.Settings.AppConfig_DetectorSTD_HatchLayer & "," & My.Settings.AppConfig_DetectorZWB_HatchLayer & "," & My.Settings.AppConfig_DetectorZWD_HatchLayer
                     ' Plain polylines and circles on the hatch layers are removed as well, not
                     ' only hatches.
-                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByObjectType(acDoc.Editor, "HATCH,LWPOLYLINE,CIRCLE", hatchLayerFileters, True)
+                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByObjectType(acDoc.Editor, "HATCH,LWPOLYLINE,CIRCLE", hatchLayerFilters, True)
                     If Not selSet Is Nothing Then
                         If selSet.Count > 0 Then
                             succ = delAllBySelSet(selSet)
@@ -677,9 +676,9 @@ Public Class AppLoad
                             acTA.AddNewlyCreatedDBObject(jig.HatchResult, True)
 
                             ' The scale factor is applied equally to X, Y and Z, with rotation 0.
-                            Dim idBrREf = BlockRefInsert(acTA, acMSBTR, blName, resP.Value, objIdBlockLayer, New Autodesk.AutoCAD.Geometry.Scale3d(scalefactor, scalefactor, scalefactor), 0, True)
+                            Dim idBlRef = BlockRefInsert(acTA, acMSBTR, blName, resP.Value, objIdBlockLayer, New Autodesk.AutoCAD.Geometry.Scale3d(scalefactor, scalefactor, scalefactor), 0, True)
 
-                            If Not idBrREf.IsValid Then
+                            If Not idBlRef.IsValid Then
                                 TORTERIOTools.TORTERIOMessaging.MessageAdd($"Block '{blName}' could not be inserted.",
                                                                  "TORTERIO.EldeFen.AppLoad.Commands.EldeFen_createNewDetector")
                             Else
@@ -687,7 +686,7 @@ Public Class AppLoad
                                 '??Je nach Band COVERAGE setzen
                                 If (My.Settings.AppConfig_CoverArea_DestAtt.Trim.Length > 0 OrElse
                                     My.Settings.AppConfig_MinLenRay_DestAtt.Trim.Length > 0) Then
-                                    Dim acBlRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = acTA.GetObject(idBrREf, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+                                    Dim acBlRef As Autodesk.AutoCAD.DatabaseServices.BlockReference = acTA.GetObject(idBlRef, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
                                     If My.Settings.AppConfig_CoverArea_DestAtt.Trim.Length > 0 Then BlockRefSetAttValue(acTA, acBlRef.AttributeCollection, My.Settings.AppConfig_CoverArea_DestAtt, DetectorJIG.BlockDrawJig.AreaStr(jig.Area))
                                     If My.Settings.AppConfig_MinLenRay_DestAtt.Trim.Length > 0 Then BlockRefSetAttValue(acTA, acBlRef.AttributeCollection, My.Settings.AppConfig_MinLenRay_DestAtt, DetectorJIG.BlockDrawJig.MinLenStr(jig.MinLen))
                                 End If
@@ -696,12 +695,12 @@ Public Class AppLoad
                                 ' that fails, the Finally disposes the transaction without a
                                 ' commit, so the new hatch, the inserted block and the attribute
                                 ' values are all discarded together.
-                                Dim detData As AppConfigFile.DetectorType.EEDdata = AppConfigFile.DetectorType.EEDdata.createEEDFromBlRefGeom(det, acTA, idBrREf)
+                                Dim detData As AppConfigFile.DetectorType.EEDdata = AppConfigFile.DetectorType.EEDdata.createEEDFromBlRefGeom(det, acTA, idBlRef)
 
                                 ''??Identifikation Melder über EED im Block vermerkt
                                 Dim succAppObjEED As Boolean = If(detData Is Nothing,
                                                                   False,
-                                                                  detData.writeEED(acTA, det, idBrREf, jig.HatchResult.ObjectId))
+                                                                  detData.writeEED(acTA, det, idBlRef, jig.HatchResult.ObjectId))
                                 If succAppObjEED Then
                                     acTA.Commit()
 
