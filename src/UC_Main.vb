@@ -83,7 +83,7 @@ Public Class UC_Main
         AppLoad.Commands.EldeFen_eraseExistingDetector()
     End Sub
 
-    Private Sub CMD_DetectType_SelectedIndexChanged(sender As Object, e As EventArgs) Handles COMB_DetectorTypes.SelectedIndexChanged
+    Private Sub COMB_DetectorTypes_SelectedIndexChanged(sender As Object, e As EventArgs) Handles COMB_DetectorTypes.SelectedIndexChanged
         ' Settings are written only when the selected type differs from the stored one.
         If My.Settings.AppConfig_DetectorTypeToCreate <> COMB_DetectorTypes.Text Then
             My.Settings.AppConfig_DetectorTypeToCreate = COMB_DetectorTypes.Text
@@ -167,7 +167,7 @@ Public Class UC_Main
             If (COMB_DetectorTypes.Items.Contains(My.Settings.AppConfig_DetectorTypeToCreate)) Then
                 COMB_DetectorTypes.SelectedItem = My.Settings.AppConfig_DetectorTypeToCreate
             Else
-                ' Selecting an entry raises CMD_DetectType_SelectedIndexChanged, which stores the
+                ' Selecting an entry raises COMB_DetectorTypes_SelectedIndexChanged, which stores the
                 ' type and refreshes the radius and mount type fields.
                 COMB_DetectorTypes.SelectedIndex = 0
             End If
@@ -220,7 +220,7 @@ Public Class UC_Main
             My.Settings.Save()
         End If
     End Sub
-    Private Sub TXT_BorderLayerDest_TextChanged(sender As Object, e As EventArgs) Handles TXT_BorderLayer_Work.TextChanged
+    Private Sub TXT_BorderLayer_Work_TextChanged(sender As Object, e As EventArgs) Handles TXT_BorderLayer_Work.TextChanged
         If (TXT_BorderLayer_Work.Text.Trim <> My.Settings.AppConfig_WallLayerName_WORK) Then
             My.Settings.AppConfig_WallLayerName_WORK = TXT_BorderLayer_Work.Text.Trim
             My.Settings.Save()

@@ -32,7 +32,7 @@ Public Class UC_QueryAndReplace
     ''' The add and remove buttons wait for a tree selection. The new-item button is enabled once a
     ''' config file has been selected.
     ''' </summary>
-    Private Sub UC_Main_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub UC_QueryAndReplace_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.CMD_NewReplacementItem.Enabled = False
         Me.CMD_addGeomItem.Enabled = False
         Me.CMD_removeGeomItem.Enabled = False
@@ -91,7 +91,7 @@ Public Class UC_QueryAndReplace
     Private Sub COMB_ConfigFiles_SelectedIndexChanged(sender As Object, e As EventArgs) Handles COMB_ConfigFiles.SelectedIndexChanged
         Me.TREE_GeomReplacements.Nodes.Clear()
         ' While the control is loading, load errors are logged only as Information.
-        Me.refreshTreeFromCongig(Me.COMB_ConfigFiles.Text, Not Me.pIsInitializing)
+        Me.refreshTreeFromConfig(Me.COMB_ConfigFiles.Text, Not Me.pIsInitializing)
         Me.CMD_NewReplacementItem.Enabled = True
     End Sub
     Private Sub CMD_NewReplacementItem_Click(sender As Object, e As EventArgs) Handles CMD_NewReplacementItem.Click
@@ -100,7 +100,7 @@ Public Class UC_QueryAndReplace
         newItem.EnsureVisible()
         TREE_GeomReplacements.SelectedNode = newItem
     End Sub
-    Private Sub CMD_selectGeomItem_Click(sender As Object, e As EventArgs) Handles CMD_addGeomItem.Click
+    Private Sub CMD_addGeomItem_Click(sender As Object, e As EventArgs) Handles CMD_addGeomItem.Click
         Dim OldMsgLastID As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         ' Works only when a definition or a filter node is selected.
         If Not Me.TREE_GeomReplacements.SelectedNode Is Nothing AndAlso (TypeOf (Me.TREE_GeomReplacements.SelectedNode) Is QRYDefinition OrElse TypeOf (Me.TREE_GeomReplacements.SelectedNode) Is UC_QueryAndReplace.QRYSourceFilterItem) Then
@@ -177,7 +177,7 @@ Public Class UC_QueryAndReplace
     ''' <summary>
     ''' Both buttons stay disabled until AfterSelect re-enables them for the next selected node.
     ''' </summary>
-    Private Sub CMD_removeItem_Click(sender As Object, e As EventArgs) Handles CMD_removeGeomItem.Click
+    Private Sub CMD_removeGeomItem_Click(sender As Object, e As EventArgs) Handles CMD_removeGeomItem.Click
         If Not Me.TREE_GeomReplacements.SelectedNode Is Nothing Then
             Me.CMD_removeGeomItem.Enabled = False
             Me.CMD_addGeomItem.Enabled = False
@@ -257,7 +257,7 @@ Public Class UC_QueryAndReplace
                         ' Strips the last five characters, assuming an extension like ".xlsx":
                         ' "C:\Cfg\rules.xlsx" gives "C:\Cfg\rules.bak".
                         Dim BakFileName As String = Mid(FileName, 1, FileName.Length - 5) & ".bak"
-                        Dim strErr As Exception = Nothing
+                        Dim bakFileErr As Exception = Nothing
                         ' An old backup is deleted first, because RenameFile cannot overwrite an
                         ' existing file. If the backup is still there afterwards, the save stops
                         ' with the workbook untouched.
@@ -266,11 +266,11 @@ Public Class UC_QueryAndReplace
                                 'Delete BAK-File
                                 My.Computer.FileSystem.DeleteFile(BakFileName)
                             Catch ex As Exception
-                                strErr = ex
+                                bakFileErr = ex
                             End Try
                         End If
                         If My.Computer.FileSystem.FileExists(BakFileName) Then
-                            TORTERIOMessaging.MessageAdd("Existing BAK file could not be deleted, function cancelled.", "TORTERIO.EldeFen.UC_QueryAndReplace.CMD_ConfigFileSave_Click", strErr, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                            TORTERIOMessaging.MessageAdd("Existing BAK file could not be deleted, function cancelled.", "TORTERIO.EldeFen.UC_QueryAndReplace.CMD_ConfigFileSave_Click", bakFileErr, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                             isok = False
                         Else
                             ' The existing workbook is moved to the .bak name, so SaveAs writes a
@@ -280,13 +280,13 @@ Public Class UC_QueryAndReplace
                                 'rename file to overwrite
                                 My.Computer.FileSystem.RenameFile(FileName, IO.Path.GetFileName(BakFileName))
                             Catch ex As Exception
-                                strErr = ex
+                                bakFileErr = ex
                             End Try
-                            ' Success is judged by which files exist. strErr is only passed on for
+                            ' Success is judged by which files exist. bakFileErr is only passed on for
                             ' the message.
                             If My.Computer.FileSystem.FileExists(BakFileName) AndAlso Not My.Computer.FileSystem.FileExists(FileName) Then
                             Else
-                                TORTERIOMessaging.MessageAdd("Renaming XLSX to BAK file failed, function cancelled.", "TORTERIO.EldeFen.UC_QueryAndReplace.CMD_ConfigFileSave_Click", strErr, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                                TORTERIOMessaging.MessageAdd("Renaming XLSX to BAK file failed, function cancelled.", "TORTERIO.EldeFen.UC_QueryAndReplace.CMD_ConfigFileSave_Click", bakFileErr, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                                 isok = False
                             End If
                         End If
@@ -324,7 +324,7 @@ Public Class UC_QueryAndReplace
             Dim RowIndex As Integer = 0
             If isok Then
                 Dim AllHeadersWritten As Boolean = False
-                Dim AllProperitesWritten As Boolean = False
+                Dim FilterHeaderWritten As Boolean = False
                 'Schleife für <ROW> und <SUBROW> Daten
                 'first value row is 4
                 RowIndex = XLSXSheetFirstValueRowIndex - 1
@@ -337,7 +337,7 @@ Public Class UC_QueryAndReplace
                         ' pXLSXPropNames. The filter header comes from a new filter, so row 2 has it
                         ' even when no definition has a filter, and isValidSheet accepts the file.
                         NodeDef.writeToExcelHeader(XlsxSheet, XLSXSheetHeaderIndexDef, XLSXSheetDefFirstColIndex)
-                        AllProperitesWritten = New QRYSourceFilterItem().writeToExcelHeader(XlsxSheet, XLSXSheetHeaderIndexFilter, XLSXSheetFilterFirstColIndex)
+                        FilterHeaderWritten = New QRYSourceFilterItem().writeToExcelHeader(XlsxSheet, XLSXSheetHeaderIndexFilter, XLSXSheetFilterFirstColIndex)
                         AllHeadersWritten = True
                     End If
                     ' RowIndex starts at 3, so the first definition goes to row 4. For example, a
@@ -353,9 +353,9 @@ Public Class UC_QueryAndReplace
                         ' this separator to tell the next definition from a filter.
                         For Each NodeFilter As QRYSourceFilterItem In NodeDef.Nodes
                             'Write Header for Filter-Table
-                            If Not AllProperitesWritten Then
+                            If Not FilterHeaderWritten Then
                                 NodeFilter.writeToExcelHeader(XlsxSheet, XLSXSheetHeaderIndexFilter, XLSXSheetFilterFirstColIndex)
-                                AllProperitesWritten = True
+                                FilterHeaderWritten = True
                             End If
                             RowIndex += 1
                             'Write Values for Filter-Table
@@ -451,11 +451,11 @@ Public Class UC_QueryAndReplace
         If My.Computer.FileSystem.DirectoryExists(FolderName) Then
             result = FolderName
         ElseIf createIfMissing Then
-            Dim appDataAllUsers As String = combinePathFolder(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, My.Application.Info.CompanyName)
-            If Not My.Computer.FileSystem.DirectoryExists(appDataAllUsers) Then
-                My.Computer.FileSystem.CreateDirectory(appDataAllUsers)
+            Dim appDataCurrentUser As String = combinePathFolder(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData, My.Application.Info.CompanyName)
+            If Not My.Computer.FileSystem.DirectoryExists(appDataCurrentUser) Then
+                My.Computer.FileSystem.CreateDirectory(appDataCurrentUser)
             End If
-            Dim AppFolder As String = combinePathFolder(appDataAllUsers, My.Settings.AppConfig_QRYCfgFolderDefault)
+            Dim AppFolder As String = combinePathFolder(appDataCurrentUser, My.Settings.AppConfig_QRYCfgFolderDefault)
             If Not My.Computer.FileSystem.DirectoryExists(AppFolder) Then
                 My.Computer.FileSystem.CreateDirectory(AppFolder)
             End If
@@ -467,7 +467,7 @@ Public Class UC_QueryAndReplace
     End Function
 #End Region
 #Region "XLSX Config-Files (Load to Tree)"
-    Private Sub refreshTreeFromCongig(ByVal FileName As String, ByVal ShowErrAsCritical As Boolean)
+    Private Sub refreshTreeFromConfig(ByVal FileName As String, ByVal ShowErrAsCritical As Boolean)
         Dim OldMsgLastID As Long = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
         Dim isok As Boolean = True
         Dim XlsxFileName As String = ""
@@ -602,7 +602,7 @@ Public Class UC_QueryAndReplace
     End Function
 #End Region
 
-#Region "Seection and conversion of Autocad-Entities"
+#Region "Selection and conversion of Autocad-Entities"
     ''' <summary>
     ''' Returns the block name without its xref prefix for block references, and "" for anything
     ''' else.
@@ -620,7 +620,7 @@ Public Class UC_QueryAndReplace
         If Not Ent Is Nothing Then
             ' Matches the exact runtime type name, so derived types fall to Case Else. For
             ' example, a Table, although it is a BlockReference, is sized by its extents.
-            Select Case CType(Ent, Object).GetType.Name
+            Select Case Ent.GetType.Name
 
 
                 Case GetType(Autodesk.AutoCAD.DatabaseServices.BlockReference).Name
@@ -806,7 +806,7 @@ Public Class QRYDefinition
     ''' </summary>
     Public Sub addSubNode(ByRef NewNode As QRYSourceFilterItem)
         If Not Me.SubNodeExists(NewNode) Then
-            Dim index As Integer = Me.Nodes.Add(NewNode)
+            Me.Nodes.Add(NewNode)
             If Not Me.IsExpanded Then
                 Me.Expand()
             End If
@@ -1006,7 +1006,7 @@ Public Class QRYSourceFilterItem
         Me.pPropGridContent = New PropGridContent(Me)
         ' Runtime type name, such as "Line", "Circle" or "BlockReference"; compare and the node
         ' label use it.
-        Me.pGeomTypeName = CType(Ent, Object).GetType.Name
+        Me.pGeomTypeName = Ent.GetType.Name
         Me.pGeomTypeSubName = getSubObjectName(Ent)
         Me.pGeomLayerFilter = getLayerName(Ent.Layer)
 
@@ -1100,7 +1100,7 @@ Public Class QRYSourceFilterItem
     ''' layer names lose their xref prefix.
     ''' </summary>
     Private Shared Function getNodeLabelStr(ByRef Ent As Autodesk.AutoCAD.DatabaseServices.Entity) As String
-        Dim result As String = CType(Ent, Object).GetType.Name & " ("
+        Dim result As String = Ent.GetType.Name & " ("
         If result.StartsWith(GetType(Autodesk.AutoCAD.DatabaseServices.BlockReference).Name) Then
             result &= getBlockName(CType(Ent, Autodesk.AutoCAD.DatabaseServices.BlockReference).Name) & " / "
         End If
