@@ -33,9 +33,9 @@ Public Class F_LineweightSelection
         Get
             If pLineweightValues Is Nothing Then
                 pLineweightValues = New List(Of LineWeightItem)
-                pLineweightValues.Add(New LineWeightItem(Me.VAL_byBlock))
-                pLineweightValues.Add(New LineWeightItem(Me.VAL_byLayer))
-                pLineweightValues.Add(New LineWeightItem(Me.VAL_Default))
+                pLineweightValues.Add(New LineWeightItem(VAL_byBlock))
+                pLineweightValues.Add(New LineWeightItem(VAL_byLayer))
+                pLineweightValues.Add(New LineWeightItem(VAL_Default))
                 ' Millimetres with two decimals, the same form getLineweight produces, so an item
                 ' built from a LineWeight matches its entry by text.
                 pLineweightValues.Add(New LineWeightItem("0.00"))

@@ -31,8 +31,6 @@ Public Class cAusw_DoublePos
             If ds.Tables.Count > 0 Then
                 Dim tmpTable As DataTable
                 tmpTable = ds.Tables(0)
-                Dim LastMaster As String = ""
-                Dim LastAdr As String = ""
                 Dim returnTable As DataTable
                 returnTable = tmpTable.Clone
                 For i = 0 To tmpTable.Rows.Count - 1

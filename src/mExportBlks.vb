@@ -68,7 +68,7 @@ Module mExportBlks
                             ' stored.
                             For Each attrName In AttributeNames
                                 If ATr.Tag.ToUpper Like attrName.ToUpper Then
-                                    Meldernummer = CType(ATr, DBText).TextString
+                                    Meldernummer = ATr.TextString
                                     Exit For
                                 End If
                             Next

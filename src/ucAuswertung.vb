@@ -46,14 +46,14 @@ Public Class ucAuswertung
         Dim drv As Data.DataRowView = TryCast(Me.dg_Erg.Rows(e.RowIndex).DataBoundItem, Data.DataRowView)
         ' Rows not backed by a DataRowView carry no data to locate.
         If drv Is Nothing Then Exit Sub
-        HiglightObject(drv.Row)
+        HighlightObject(drv.Row)
     End Sub
 
     ''' <summary>
     ''' Setzt den Focus auf ein Element.
     ''' </summary>
     ''' <param name="dr">Datenzeile des Elements</param>
-    Private Sub HiglightObject(ByVal dr As Data.DataRow)
+    Private Sub HighlightObject(ByVal dr As Data.DataRow)
         If dr Is Nothing Then Exit Sub
         Try
 
@@ -95,7 +95,6 @@ Public Class ucAuswertung
                         Dim ent As Entity = DirectCast(acTrans.GetObject(objID, OpenMode.ForRead), Entity)
 
                         If TypeOf ent Is Viewport Then
-                            ent = DirectCast(ent, Viewport)
                             Dim aVp As Viewport = DirectCast(ent, Viewport)
                             Dim vc As Point3d = New Point3d(aVp.ViewCenter.X, aVp.ViewCenter.Y, 0)
 
