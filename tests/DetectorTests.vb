@@ -5,7 +5,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO.EldeFen
 Imports Settings = TORTERIO.EldeFen.My.MySettings
 
-''' <summary>J4 (detector configuration on the Main tab), J6 (coverage hatches), J7 (new detector), J8 (move), J9 (erase).</summary>
+''' <summary>Detector configuration on the Main tab, coverage hatches, and placing, moving and erasing a detector.</summary>
 Public Class DetectorTests
 
     Private Const EEDApp As String = "TORTERIO_ELDEFEN"
@@ -100,7 +100,7 @@ Public Class DetectorTests
         Return result
     End Function
 
-    ' ---- J4 ----
+    ' ---- Detector configuration ----
 
     <Fact>
     Public Sub MainTab_ListsWorkbooks_ImportsTypes_ShowsRadiusByTheSheetsFormulaAndMountType()
@@ -213,7 +213,7 @@ Public Class DetectorTests
             End Sub)
     End Sub
 
-    ' ---- J6 ----
+    ' ---- Coverage hatches ----
 
     <Fact>
     Public Sub DrawDetectorHatches_CircleOrClippedPolygon_AttributesAndEED_RedrawReplaces_DeleteRemoves()
@@ -257,7 +257,7 @@ Public Class DetectorTests
             End Sub)
     End Sub
 
-    ' ---- J7 ----
+    ' ---- New detector ----
 
     <Fact>
     Public Sub CreateNewDetector_InsertsScaledBlockWithHatchAttributesAndEED()
@@ -342,7 +342,7 @@ Public Class DetectorTests
             End Sub)
     End Sub
 
-    ' ---- J8, J9 ----
+    ' ---- Move and erase ----
 
     ''' <summary>A drawing with borders and one detector placed at 3,5 through the Main tab; body gets the block and its hatch.</summary>
     Private Shared Sub WithPlacedDetector(body As Action(Of Document, BlockReference, Hatch))

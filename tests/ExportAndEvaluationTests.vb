@@ -6,7 +6,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO.EldeFen
 Imports AcApp = Autodesk.AutoCAD.ApplicationServices.Application
 
-''' <summary>J12 (export to MelderDB.sqlite on save) and J13 (the Auswertungen tab).</summary>
+''' <summary>The export to MelderDB.sqlite on save, and the Auswertungen tab.</summary>
 Public Class ExportAndEvaluationTests
 
     ''' <summary>Writes a drawing whose MELDER_STD blocks carry FLAECHE first, then MELDERNR; detectors as (number, x, y).</summary>

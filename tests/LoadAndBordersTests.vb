@@ -4,7 +4,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports TORTERIO.EldeFen
 Imports Settings = TORTERIO.EldeFen.My.MySettings
 
-''' <summary>J1 (loading through the host example) and J5 (room borders).</summary>
+''' <summary>Loading through the host example, and the room borders.</summary>
 Public Class LoadAndBordersTests
 
     Private Shared Function RunHost(drawing As String, input As String) As String

@@ -11,8 +11,8 @@ Imports TORTERIO.TORTERIOAcadConn
 Imports Settings = TORTERIO.EldeFen.My.MySettings
 
 ''' <summary>
-''' J2 (palette), J3 (settings grid), J11 (layer names), J10 (freezing hatch layers) and J15
-''' (unload), through EldeFen_LOAD's palette as the user works it.
+''' The palette, the settings grid, the layer names, freezing hatch layers and unloading,
+''' through EldeFen_LOAD's palette as the user works it.
 ''' </summary>
 Public Class PaletteAndSettingsTests
 

@@ -9,7 +9,7 @@ Imports Settings = TORTERIO.EldeFen.My.MySettings
 Imports QRYDefinition = TORTERIO.EldeFen.UC_QueryAndReplace.QRYDefinition
 Imports QRYSourceFilterItem = TORTERIO.EldeFen.UC_QueryAndReplace.QRYSourceFilterItem
 
-''' <summary>J14: the AnfrageUndErsetung tab (rule files, filters picked from the drawing, the two property grids).</summary>
+''' <summary>The AnfrageUndErsetung tab (rule files, filters picked from the drawing, the two property grids).</summary>
 Public Class QueryAndReplaceTests
 
     ''' <summary>A TEXT inside INNER inside XR|OUTER, a circle, a line, a text and an xref insert.</summary>
