@@ -109,7 +109,7 @@ Public Class AppObjects
             End Select
 
             'Calculate Circle
-            Dim fCircle1 As New Circle(pBlRef.Position, New Vector3d(0, 0, 1), pRadius)
+            Dim fCircle1 As New Circle(pBlRef.Position, Vector3d.ZAxis, pRadius)
             Dim fBorderObjs As New List(Of BorderItem)
             If BorderItems IsNot Nothing Then
                 For Each vBorderItem In BorderItems
@@ -281,7 +281,7 @@ Public Class AppObjects
 
             Private pTrAct As Transaction = Nothing
             Private pModSp As BlockTableRecord = Nothing
-            Private pBasePt As New Point3d(0, 0, 0)
+            Private pBasePt As Point3d = Point3d.Origin
 
             Private pBorderObjs As List(Of BorderItem) = Nothing
             Private pBorderIgnoreObjs As List(Of BorderItem) = Nothing
@@ -327,7 +327,7 @@ Public Class AppObjects
                 pDestLayerID = DestLayerID
 
                 pOpts = New JigPromptPointOptions("Punkt zeigen: ")
-                pCircle1 = New Circle(pOpts.BasePoint, New Vector3d(0, 0, 1), pRadius)
+                pCircle1 = New Circle(pOpts.BasePoint, Vector3d.ZAxis, pRadius)
 
                 pModSp.AppendEntity(pCircle1)
                 pTrAct.AddNewlyCreatedDBObject(pCircle1, True)
