@@ -159,7 +159,7 @@ Namespace AcadHost
         Private pPendingPos As Integer
 
         Friend Sub New(source As IO.TextReader)
-            Dim reader As New Thread(
+            Dim readerThread As New Thread(
                 Sub()
                     Dim line As String = source.ReadLine()
                     While line IsNot Nothing
@@ -168,7 +168,7 @@ Namespace AcadHost
                     End While
                     pLines.CompleteAdding()
                 End Sub) With {.IsBackground = True}
-            reader.Start()
+            readerThread.Start()
         End Sub
 
         Public Overrides Function ReadLine() As String

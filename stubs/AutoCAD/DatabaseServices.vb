@@ -803,10 +803,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim all As List(Of List(Of TypedValue)) = SplitXData(If(pXData Is Nothing, New TypedValue() {}, pXData.ToArray()))
                 For Each g As List(Of TypedValue) In groups
                     Dim appName As String = CStr(g(0).Value)
-                    Dim existing As Integer = all.FindIndex(Function(a) String.Equals(CStr(a(0).Value), appName, StringComparison.OrdinalIgnoreCase))
-                    If existing >= 0 Then all.RemoveAt(existing)
+                    Dim existingIndex As Integer = all.FindIndex(Function(a) String.Equals(CStr(a(0).Value), appName, StringComparison.OrdinalIgnoreCase))
+                    If existingIndex >= 0 Then all.RemoveAt(existingIndex)
                     If g.Count > 1 Then
-                        If existing >= 0 Then all.Insert(existing, g) Else all.Add(g)
+                        If existingIndex >= 0 Then all.Insert(existingIndex, g) Else all.Add(g)
                     End If
                 Next
                 pXData = all.SelectMany(Function(g) g).ToList()

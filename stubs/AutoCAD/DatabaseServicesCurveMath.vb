@@ -214,9 +214,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If d > a.Radius + b.Radius + CurveSegment.Tolerance OrElse d < Math.Abs(a.Radius - b.Radius) - CurveSegment.Tolerance Then Return result
             Dim along As Double = (a.Radius * a.Radius - b.Radius * b.Radius + d * d) / (2 * d)
             Dim h As Double = Math.Sqrt(Math.Max(0, a.Radius * a.Radius - along * along))
-            Dim bx As Double = a.Center.X + along * dx / d, by As Double = a.Center.Y + along * dy / d
-            Dim candidates As New List(Of Point2d) From {New Point2d(bx - h * dy / d, by + h * dx / d)}
-            If h > CurveSegment.Tolerance Then candidates.Add(New Point2d(bx + h * dy / d, by - h * dx / d))
+            Dim footX As Double = a.Center.X + along * dx / d, footY As Double = a.Center.Y + along * dy / d
+            Dim candidates As New List(Of Point2d) From {New Point2d(footX - h * dy / d, footY + h * dx / d)}
+            If h > CurveSegment.Tolerance Then candidates.Add(New Point2d(footX + h * dy / d, footY - h * dx / d))
             For Each p As Point2d In candidates
                 Dim ta As Double = a.ArcParameter(p.X, p.Y)
                 If ta >= 0 AndAlso b.ArcParameter(p.X, p.Y) >= 0 Then result.Add(ta)

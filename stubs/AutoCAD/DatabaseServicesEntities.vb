@@ -235,10 +235,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ''' <summary>Outline used for intersections; by default the rectangle of the extents.</summary>
         Friend Overridable Function GetIntersectSegments() As List(Of CurveSegment)
-            Dim e As Extents3d = ComputeExtents()
-            Dim z As Double = e.MinPoint.Z
-            Dim p1 As New Point3d(e.MinPoint.X, e.MinPoint.Y, z), p2 As New Point3d(e.MaxPoint.X, e.MinPoint.Y, z)
-            Dim p3 As New Point3d(e.MaxPoint.X, e.MaxPoint.Y, z), p4 As New Point3d(e.MinPoint.X, e.MaxPoint.Y, z)
+            Dim ext As Extents3d = ComputeExtents()
+            Dim z As Double = ext.MinPoint.Z
+            Dim p1 As New Point3d(ext.MinPoint.X, ext.MinPoint.Y, z), p2 As New Point3d(ext.MaxPoint.X, ext.MinPoint.Y, z)
+            Dim p3 As New Point3d(ext.MaxPoint.X, ext.MaxPoint.Y, z), p4 As New Point3d(ext.MinPoint.X, ext.MaxPoint.Y, z)
             Return New List(Of CurveSegment) From {CurveSegment.FromLine(p1, p2), CurveSegment.FromLine(p2, p3), CurveSegment.FromLine(p3, p4), CurveSegment.FromLine(p4, p1)}
         End Function
 
@@ -344,8 +344,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private pEnd As Point3d
 
         Public Sub New()
-            pStart = New Point3d(0, 0, 0)
-            pEnd = New Point3d(0, 0, 0)
+            pStart = Point3d.Origin
+            pEnd = Point3d.Origin
         End Sub
 
         Public Sub New(pointer1 As Point3d, pointer2 As Point3d)
@@ -1243,16 +1243,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Overrides Sub TransformGeometry(transform As Matrix3d)
             If Not transform.KeepsXYPlane Then Throw New InvalidOperationException("eCannotTransform: only transforms that keep the XY plane are supported.")
             Dim basePoint As Point3d = Definition.Origin
-            Dim n As Matrix3d = transform * BlockTransform
-            Dim rotation As Double = Math.Atan2(n.Item(1, 0), n.Item(0, 0))
+            Dim combined As Matrix3d = transform * BlockTransform
+            Dim rotation As Double = Math.Atan2(combined.Item(1, 0), combined.Item(0, 0))
             Dim c As Double = Math.Cos(rotation), s As Double = Math.Sin(rotation)
-            Dim sx As Double = Math.Sqrt(n.Item(0, 0) ^ 2 + n.Item(1, 0) ^ 2)
-            Dim sy As Double = -s * n.Item(0, 1) + c * n.Item(1, 1)
-            Dim shear As Double = c * n.Item(0, 1) + s * n.Item(1, 1)
-            If Math.Abs(shear) > 0.000000001 * Math.Max(1, Math.Abs(sy)) Then Throw New InvalidOperationException("eCannotScaleNonUniformly")
-            pPosition = n.TransformPoint(basePoint)
+            Dim sx As Double = Math.Sqrt(combined.Item(0, 0) ^ 2 + combined.Item(1, 0) ^ 2)
+            Dim sy As Double = -s * combined.Item(0, 1) + c * combined.Item(1, 1)
+            Dim shear As Double = c * combined.Item(0, 1) + s * combined.Item(1, 1)
+            If Math.Abs(shear) > CurveSegment.Tolerance * Math.Max(1, Math.Abs(sy)) Then Throw New InvalidOperationException("eCannotScaleNonUniformly")
+            pPosition = combined.TransformPoint(basePoint)
             pRotation = CurveSegment.NormalizeAngle(rotation)
-            pScale = New Scale3d(sx, sy, n.Item(2, 2))
+            pScale = New Scale3d(sx, sy, combined.Item(2, 2))
             For Each att As AttributeReference In Attributes
                 OpenSubObjectForWrite(att)
                 att.TransformGeometry(transform)

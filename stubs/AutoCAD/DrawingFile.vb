@@ -161,14 +161,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If Not RecordKeys.ContainsKey(r.Keyword) Then Throw r.Fail("unknown record")
                 Dim allowed As IEnumerable(Of String) = RecordKeys(r.Keyword)
                 If Not {"LTYPE", "REGAPP", "LAYER", "BLOCK", "ENDBLOCK"}.Contains(r.Keyword) Then allowed = allowed.Concat(CommonKeys)
-                For p As Integer = 1 To parts.Length - 1
-                    If parts(p) = "" Then Continue For
-                    Dim eq As Integer = parts(p).IndexOf("="c)
-                    If eq <= 0 Then Throw r.Fail("field without key=value: '" & parts(p) & "'")
-                    Dim key As String = parts(p).Substring(0, eq)
+                For fieldIndex As Integer = 1 To parts.Length - 1
+                    If parts(fieldIndex) = "" Then Continue For
+                    Dim eq As Integer = parts(fieldIndex).IndexOf("="c)
+                    If eq <= 0 Then Throw r.Fail("field without key=value: '" & parts(fieldIndex) & "'")
+                    Dim key As String = parts(fieldIndex).Substring(0, eq)
                     If Not allowed.Contains(key) Then Throw r.Fail("unknown key '" & key & "'")
                     If r.Fields.ContainsKey(key) Then Throw r.Fail("key given twice: " & key)
-                    r.Fields.Add(key, parts(p).Substring(eq + 1))
+                    r.Fields.Add(key, parts(fieldIndex).Substring(eq + 1))
                 Next
                 result.Add(r)
             Next
@@ -187,8 +187,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     Dim layer As LayerTableRecord = DirectCast(EnsureRecord(db.LayerTableDirect, name, r.Handle(), Function() New LayerTableRecord()), LayerTableRecord)
                     Dim color As Integer = r.Int("color", 7)
                     If color < 1 OrElse color > 255 Then Throw r.Fail("layer colour must be 1-255")
-                    Dim lw As Integer = r.Int("lw", -3)
-                    If lw = -1 OrElse lw = -2 OrElse Not LineWeights.IsValid(CType(lw, LineWeight)) Then Throw r.Fail("invalid layer lineweight " & lw.ToString(Invariant))
+                    Dim lw As Integer = r.Int("lw", LineWeight.ByLineWeightDefault)
+                    If lw = LineWeight.ByLayer OrElse lw = LineWeight.ByBlock OrElse Not LineWeights.IsValid(CType(lw, LineWeight)) Then Throw r.Fail("invalid layer lineweight " & lw.ToString(Invariant))
                     Dim transp As Integer = r.Int("transp", 0)
                     If transp < 0 OrElse transp > 90 Then Throw r.Fail("layer transparency must be 0-90")
                     Dim ltName As String = r.Text("ltype", "Continuous")
@@ -243,9 +243,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Case "LWPOLYLINE"
                     Dim pl As New Polyline()
                     For Each v As String In r.Required("verts").Split(";"c).Where(Function(x) x.Trim() <> "")
-                        Dim n As String() = v.Split(","c)
-                        If n.Length < 2 OrElse n.Length > 3 Then Throw r.Fail("a vertex is x,y,bulge: '" & v & "'")
-                        pl.AddVertexAt(pl.NumberOfVertices, New Point2d(r.ParseNumber(n(0)), r.ParseNumber(n(1))), If(n.Length = 3, r.ParseNumber(n(2)), 0), 0, 0)
+                        Dim coords As String() = v.Split(","c)
+                        If coords.Length < 2 OrElse coords.Length > 3 Then Throw r.Fail("a vertex is x,y,bulge: '" & v & "'")
+                        pl.AddVertexAt(pl.NumberOfVertices, New Point2d(r.ParseNumber(coords(0)), r.ParseNumber(coords(1))), If(coords.Length = 3, r.ParseNumber(coords(2)), 0), 0, 0)
                     Next
                     Dim closed As Integer = r.Int("closed", 0)
                     If closed <> 0 AndAlso closed <> 1 Then Throw r.Fail("closed is 0 or 1")
@@ -300,9 +300,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                     Else
                         Dim vertices As New List(Of PolyVertex)
                         For Each v As String In r.Required("boundary").Split(";"c).Where(Function(x) x.Trim() <> "")
-                            Dim n As String() = v.Split(","c)
-                            If n.Length <> 2 Then Throw r.Fail("a boundary point is x,y: '" & v & "'")
-                            vertices.Add(New PolyVertex(New Point2d(r.ParseNumber(n(0)), r.ParseNumber(n(1))), 0, 0, 0))
+                            Dim coords As String() = v.Split(","c)
+                            If coords.Length <> 2 Then Throw r.Fail("a boundary point is x,y: '" & v & "'")
+                            vertices.Add(New PolyVertex(New Point2d(r.ParseNumber(coords(0)), r.ParseNumber(coords(1))), 0, 0, 0))
                         Next
                         h.AddLoop(New HatchLoop(HatchLoopTypes.Default, vertices, 0))
                     End If
@@ -345,7 +345,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If color < 0 OrElse color > 256 Then Throw r.Fail("colour must be 0-256")
             Dim ltName As String = r.Text("ltype", "ByLayer")
             Dim lt As SymbolTableRecord = EnsureRecord(db.LinetypeTableDirect, ltName, 0, Function() New LinetypeTableRecord())
-            Dim lw As Integer = r.Int("lw", -1)
+            Dim lw As Integer = r.Int("lw", LineWeight.ByLayer)
             If Not LineWeights.IsValid(CType(lw, LineWeight)) Then Throw r.Fail("invalid lineweight " & lw.ToString(Invariant))
             Dim transparency As Colors.Transparency
             Dim transpText As String = r.Text("transp", "bylayer").Trim().ToLowerInvariant()
@@ -370,7 +370,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                         Dim colon As Integer = items(i).IndexOf(":"c)
                         If colon <= 0 Then Throw r.Fail("xdata value is code:value: '" & items(i) & "'")
                         Dim code As Integer
-                        If Not Integer.TryParse(items(i).Substring(0, colon), code) OrElse code < 1000 OrElse code > 1071 OrElse code = 1001 Then Throw r.Fail("invalid xdata code '" & items(i) & "'")
+                        If Not Integer.TryParse(items(i).Substring(0, colon), code) OrElse code < 1000 OrElse code > 1071 OrElse code = DxfCode.ExtendedDataRegAppName Then Throw r.Fail("invalid xdata code '" & items(i) & "'")
                         values.Add(New TypedValue(CType(code, DxfCode), XDataValue(r, code, Unescape(items(i).Substring(colon + 1)))))
                     Next
                 Next
@@ -496,8 +496,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             For Each s As CurveSegment In hl.Segments()
                 Dim steps As Integer = If(s.IsArc, Math.Max(1, CInt(Math.Ceiling(Math.Abs(s.Sweep) / (Math.PI / 36)))), 1)
                 For k As Integer = 0 To steps - 1
-                    Dim p As Point3d = s.PointAt(k / steps)
-                    points.Add(N(p.X) & "," & N(p.Y))
+                    Dim pt As Point3d = s.PointAt(k / steps)
+                    points.Add(N(pt.X) & "," & N(pt.Y))
                 Next
             Next
             If hl.Segments().Count = 0 Then points.AddRange(hl.Vertices.Select(Function(v) N(v.Point.X) & "," & N(v.Point.Y)))

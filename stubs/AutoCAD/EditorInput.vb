@@ -208,7 +208,7 @@ Namespace Autodesk.AutoCAD.EditorInput
             Dim prompts As New JigPrompts()
             jig.RunSampler(prompts)
             Dim acquired As PromptPointResult = prompts.LastResult
-            If acquired Is Nothing OrElse acquired.Status <> PromptStatus.OK Then Return New PromptPointResult(PromptStatus.Cancel, New Point3d(0, 0, 0))
+            If acquired Is Nothing OrElse acquired.Status <> PromptStatus.OK Then Return New PromptPointResult(PromptStatus.Cancel, Point3d.Origin)
             LastPreview = New GraphicsInterface.WorldDraw()
             jig.RunWorldDraw(LastPreview)
             Return New PromptPointResult(PromptStatus.OK, acquired.Value)
@@ -485,7 +485,7 @@ Namespace Autodesk.AutoCAD.EditorInput
 
     Public NotInheritable Class JigPromptPointOptions
         Private ReadOnly pMessage As String
-        Private ReadOnly pBasePoint As New Point3d(0, 0, 0)
+        Private ReadOnly pBasePoint As Point3d = Point3d.Origin
 
         Public Sub New(message As String)
             pMessage = message

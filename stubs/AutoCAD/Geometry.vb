@@ -347,8 +347,8 @@ Namespace Autodesk.AutoCAD.Geometry
 
         ''' <summary>The XY plane through the origin.</summary>
         Public Sub New()
-            pOrigin = New Point3d(0, 0, 0)
-            pNormal = New Vector3d(0, 0, 1)
+            pOrigin = Point3d.Origin
+            pNormal = Vector3d.ZAxis
         End Sub
 
         Public Sub New(origin As Point3d, normal As Vector3d)
@@ -429,7 +429,7 @@ Namespace Autodesk.AutoCAD.Geometry
         End Sub
 
         Private Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return pPoints.Select(Function(p) CObj(p)).ToList().GetEnumerator()
+            Return pPoints.ToList().GetEnumerator()
         End Function
     End Class
 

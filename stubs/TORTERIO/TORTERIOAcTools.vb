@@ -73,8 +73,8 @@ Namespace TORTERIO.TORTERIOAcadConn
             For Each pattern As String In patterns.Split(","c, ";"c)
                 Dim p As String = pattern.Trim()
                 If p = "" Then Continue For
-                Dim regex As String = "^" & Global.System.Text.RegularExpressions.Regex.Escape(p).Replace("\*", ".*").Replace("\?", ".") & "$"
-                If Global.System.Text.RegularExpressions.Regex.IsMatch(value, regex, Global.System.Text.RegularExpressions.RegexOptions.IgnoreCase Or Global.System.Text.RegularExpressions.RegexOptions.Singleline) Then Return True
+                Dim regexPattern As String = "^" & Global.System.Text.RegularExpressions.Regex.Escape(p).Replace("\*", ".*").Replace("\?", ".") & "$"
+                If Global.System.Text.RegularExpressions.Regex.IsMatch(value, regexPattern, Global.System.Text.RegularExpressions.RegexOptions.IgnoreCase Or Global.System.Text.RegularExpressions.RegexOptions.Singleline) Then Return True
             Next
             Return False
         End Function
