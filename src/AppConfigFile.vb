@@ -12,9 +12,9 @@ Public Class AppConfigFile
     Private pDetectorTypes As SortedList(Of String, AppConfigFile.DetectorType)
     Private pXlsSheet As ExcelWorksheet
     'some lists used buffered in memory
-    Private pDetectorNamesSTD As List(Of String)
-    Private pDetectorNamesZWB As List(Of String)
-    Private pDetectorNamesZWD As List(Of String)
+    Private pDetectorBlockNamesSTD As List(Of String)
+    Private pDetectorBlockNamesZWB As List(Of String)
+    Private pDetectorBlockNamesZWD As List(Of String)
 
     'Singleton-Variable
     Private Shared pSharedInstance As AppConfigFile = Nothing
@@ -162,50 +162,50 @@ Public Class AppConfigFile
         End Get
     End Property
 
-    Friend ReadOnly Property getDetectorNamesSTD() As List(Of String)
+    Friend ReadOnly Property getDetectorBlockNamesSTD() As List(Of String)
         Get
             ' The block names are collected once; the list is empty when no detector has this
             ' mount type.
-            If pDetectorNamesSTD Is Nothing Then
+            If pDetectorBlockNamesSTD Is Nothing Then
                 Dim lNames As List(Of String) = New List(Of String)
                 For Each iDT As DetectorType In pDetectorTypes.Values
                     If iDT.MountType = DetectorType.MountingType.STD Then
                         lNames.Add(iDT.BlockName)
                     End If
                 Next
-                pDetectorNamesSTD = lNames
+                pDetectorBlockNamesSTD = lNames
             End If
-            Return pDetectorNamesSTD
+            Return pDetectorBlockNamesSTD
         End Get
     End Property
 
-    Friend ReadOnly Property getDetectorNamesZWB() As List(Of String)
+    Friend ReadOnly Property getDetectorBlockNamesZWB() As List(Of String)
         Get
-            If pDetectorNamesZWB Is Nothing Then
+            If pDetectorBlockNamesZWB Is Nothing Then
                 Dim lNames As List(Of String) = New List(Of String)
                 For Each iDT As DetectorType In pDetectorTypes.Values
                     If iDT.MountType = DetectorType.MountingType.ZWB Then
                         lNames.Add(iDT.BlockName)
                     End If
                 Next
-                pDetectorNamesZWB = lNames
+                pDetectorBlockNamesZWB = lNames
             End If
-            Return pDetectorNamesZWB
+            Return pDetectorBlockNamesZWB
         End Get
     End Property
 
-    Friend ReadOnly Property getDetectorNamesZWD() As List(Of String)
+    Friend ReadOnly Property getDetectorBlockNamesZWD() As List(Of String)
         Get
-            If pDetectorNamesZWD Is Nothing Then
+            If pDetectorBlockNamesZWD Is Nothing Then
                 Dim lNames As List(Of String) = New List(Of String)
                 For Each iDT As DetectorType In pDetectorTypes.Values
                     If iDT.MountType = DetectorType.MountingType.ZWD Then
                         lNames.Add(iDT.BlockName)
                     End If
                 Next
-                pDetectorNamesZWD = lNames
+                pDetectorBlockNamesZWD = lNames
             End If
-            Return pDetectorNamesZWD
+            Return pDetectorBlockNamesZWD
         End Get
     End Property
 

@@ -415,7 +415,7 @@ Public Class AppLoad
                 If succ Then
                     ' The configured block names are joined with commas into a single filter
                     ' string.
-                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByBlockNames(acDoc.Editor, Join(AppConfigFile.sharedInstance.getDetectorNamesSTD.ToArray, ","), "*", True)
+                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByBlockNames(acDoc.Editor, Join(AppConfigFile.sharedInstance.getDetectorBlockNamesSTD.ToArray, ","), "*", True)
                     If Not selSet Is Nothing Then
                         If selSet.Count > 0 Then
                             dBlRefIdsSTD = New Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection(selSet.GetObjectIds)
@@ -427,7 +427,7 @@ Public Class AppLoad
 
                 Dim dBlRefIdsZWD As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = Nothing
                 If succ Then
-                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByBlockNames(acDoc.Editor, Join(AppConfigFile.sharedInstance.getDetectorNamesZWD.ToArray, ","), "*", True)
+                    Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet = getSelectionSet_ByBlockNames(acDoc.Editor, Join(AppConfigFile.sharedInstance.getDetectorBlockNamesZWD.ToArray, ","), "*", True)
                     If Not selSet Is Nothing Then
                         If selSet.Count > 0 Then
                             dBlRefIdsZWD = New Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection(selSet.GetObjectIds)
@@ -440,7 +440,7 @@ Public Class AppLoad
                 Dim dBlRefIdsZWB As Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection = Nothing
                 If succ Then
                     Dim selSet As Autodesk.AutoCAD.EditorInput.SelectionSet
-                    selSet = getSelectionSet_ByBlockNames(acDoc.Editor, Join(AppConfigFile.sharedInstance.getDetectorNamesZWB.ToArray, ","), "*", True)
+                    selSet = getSelectionSet_ByBlockNames(acDoc.Editor, Join(AppConfigFile.sharedInstance.getDetectorBlockNamesZWB.ToArray, ","), "*", True)
                     If Not selSet Is Nothing Then
                         If selSet.Count > 0 Then
                             dBlRefIdsZWB = New Autodesk.AutoCAD.DatabaseServices.ObjectIdCollection(selSet.GetObjectIds)
